@@ -1,8 +1,8 @@
 Imports System.Reflection
 Imports System.Text
 Imports System.Xml
-Imports JalroMex.text
-Imports JalroMex.text.pdf
+Imports iTextSharp.text
+Imports iTextSharp.text.pdf
 Imports System.Security.Cryptography.X509Certificates
 Imports Org.BouncyCastle.X509
 Imports Microsoft.Win32
@@ -58,13 +58,13 @@ Public Class PDF
     ''' Reader for the loaded document. Every load and every ReloadToReader replaces it, and
     ''' UnloadAll sets it to Nothing.
     ''' </summary>
-    Private avl As JalroMex.text.pdf.PdfReader
+    Private avl As iTextSharp.text.pdf.PdfReader
     ''' <summary>
     ''' Stamper that applies all edits (metadata, form fields, flattening, attachments,
     ''' encryption) to the reader's document. It writes the result into MemStream when it is
     ''' closed.
     ''' </summary>
-    Private Stamper As JalroMex.text.pdf.PdfStamper
+    Private Stamper As iTextSharp.text.pdf.PdfStamper
     ''' <summary>
     ''' Target of the stamper. It holds the finished PDF only after the stamper has been closed
     ''' with CloseStream set to False, which keeps the stream readable.
@@ -307,13 +307,13 @@ Public Class PDF
             If System.IO.File.Exists(PDFPath) Then
                 If Err.Number = 0 Then
                     If OwnwerPass = "" Then
-                        avl = New JalroMex.text.pdf.PdfReader(PDFPath)
+                        avl = New iTextSharp.text.pdf.PdfReader(PDFPath)
                     Else
                         ' The owner password is converted with ASCII encoding, so any
                         ' character outside ASCII is replaced with a question mark before the
                         ' reader sees it.
                         passwordbyte = System.Text.Encoding.ASCII.GetBytes(OwnwerPass)
-                        avl = New JalroMex.text.pdf.PdfReader(PDFPath, passwordbyte)
+                        avl = New iTextSharp.text.pdf.PdfReader(PDFPath, passwordbyte)
 
                     End If
                 End If
@@ -341,12 +341,12 @@ Public Class PDF
                 ' until ReloadToReader or an encryption member closes it.
                 MemStream = New IO.MemoryStream
                 If _appendmode = False Then
-                    Stamper = New JalroMex.text.pdf.PdfStamper(avl, MemStream)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream)
                 Else
                     ' The four-argument form passes a null version character, which keeps the
                     ' source PDF version, and True for append. The output is then the original
                     ' bytes followed by an incremental update.
-                    Stamper = New JalroMex.text.pdf.PdfStamper(avl, MemStream, ControlChars.NullChar, True)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream, ControlChars.NullChar, True)
                 End If
 
                 ' Outside append mode, the Creator and Producer entries are replaced with a
@@ -354,7 +354,7 @@ Public Class PDF
                 ' compared in lower case. In append mode the info dictionary is left
                 ' untouched.
                 If _appendmode = False Then
-                    Dim docInfo As Generic.Dictionary(Of String, String) = avl.Info
+                    Dim docInfo As System.util.INullValueDictionary(Of String, String) = avl.Info
 
                     If docInfo.Count > 0 Then
                         NewDocTitle = LCase(docInfo("Creator"))
@@ -412,10 +412,10 @@ Public Class PDF
         ' block. The reader constructor then fails as well, leaving avl as it was.
         If PDFBytes.Length > 0 Then
             If OwnwerPass = "" Then
-                avl = New JalroMex.text.pdf.PdfReader(PDFBytes)
+                avl = New iTextSharp.text.pdf.PdfReader(PDFBytes)
             Else
                 passwordbyte = System.Text.Encoding.ASCII.GetBytes(OwnwerPass)
-                avl = New JalroMex.text.pdf.PdfReader(PDFBytes, passwordbyte)
+                avl = New iTextSharp.text.pdf.PdfReader(PDFBytes, passwordbyte)
             End If
         End If
 
@@ -429,13 +429,13 @@ Public Class PDF
                 MemStream = New IO.MemoryStream
 
                 If _appendmode = False Then
-                    Stamper = New JalroMex.text.pdf.PdfStamper(avl, MemStream)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream)
                 Else
-                    Stamper = New JalroMex.text.pdf.PdfStamper(avl, MemStream, ControlChars.NullChar, True)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream, ControlChars.NullChar, True)
                 End If
 
                 If _appendmode = False Then
-                    Dim docInfo As Generic.Dictionary(Of String, String) = avl.Info
+                    Dim docInfo As System.util.INullValueDictionary(Of String, String) = avl.Info
 
                     If docInfo.Count > 0 Then
                         NewDocTitle = LCase(docInfo("Creator"))
@@ -533,7 +533,7 @@ Public Class PDF
         Dim NewDocTitle As String = ""
 
         If _appendmode = False Then
-            Dim docInfo As Generic.Dictionary(Of String, String) = avl.Info
+            Dim docInfo As System.util.INullValueDictionary(Of String, String) = avl.Info
 
             If docInfo.Count > 0 Then
                 NewDocTitle = LCase(docInfo("Creator"))
@@ -568,7 +568,7 @@ Public Class PDF
         ' Captures the committed bytes before the stream is handed to the new reader.
         PDFBytes = MemStream.ToArray
 
-        avl = New JalroMex.text.pdf.PdfReader(MemStream)
+        avl = New iTextSharp.text.pdf.PdfReader(MemStream)
 
         If avl.FileLength > 0 Then
             If Err.Number = 0 Then
@@ -581,9 +581,9 @@ Public Class PDF
                 MemStream.Dispose()
                 MemStream = New IO.MemoryStream
                 If _appendmode = False Then
-                    Stamper = New JalroMex.text.pdf.PdfStamper(avl, MemStream)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream)
                 Else
-                    Stamper = New JalroMex.text.pdf.PdfStamper(avl, MemStream, ControlChars.NullChar, True)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream, ControlChars.NullChar, True)
                 End If
                 _pdfloaded = True
             End If
@@ -614,12 +614,12 @@ Public Class PDF
         Get
             On Error Resume Next
 
-            Dim nAcroFields As JalroMex.text.pdf.AcroFields = Stamper.AcroFields
+            Dim nAcroFields As iTextSharp.text.pdf.AcroFields = Stamper.AcroFields
 
             ' The getter returns a value only for text fields. For other field types, unknown
             ' names or a document without a form, it returns Nothing.
             If nAcroFields.Fields.Count > 0 Then
-                If nAcroFields.GetFieldType(FieldName) = JalroMex.text.pdf.AcroFields.FIELD_TYPE_TEXT Then
+                If nAcroFields.GetFieldType(FieldName) = iTextSharp.text.pdf.AcroFields.FIELD_TYPE_TEXT Then
                     Return nAcroFields.GetField(FieldName)
                 End If
             End If
@@ -630,7 +630,7 @@ Public Class PDF
             On Error Resume Next
 
             Dim Fieldname_ds As String = ""
-            Dim nAcroFields As JalroMex.text.pdf.AcroFields = Stamper.AcroFields
+            Dim nAcroFields As iTextSharp.text.pdf.AcroFields = Stamper.AcroFields
 
             Dim ex_datasetreal As Boolean = False
 
@@ -657,7 +657,7 @@ Public Class PDF
             ' AcroForm fallback: only text fields are written, and only when the value
             ' differs, so setting the same value twice changes nothing.
             If nAcroFields.Fields.Count > 0 And ex_datasetreal = False Then
-                If nAcroFields.GetFieldType(FieldName) = JalroMex.text.pdf.AcroFields.FIELD_TYPE_TEXT Then
+                If nAcroFields.GetFieldType(FieldName) = iTextSharp.text.pdf.AcroFields.FIELD_TYPE_TEXT Then
                     If nAcroFields.GetField(FieldName) <> value Then
 
                         nAcroFields.SetField(FieldName, value)
