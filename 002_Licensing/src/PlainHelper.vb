@@ -94,7 +94,7 @@ Public Module LiceHelper
     ''' </summary>
     Public ReadOnly Property CallingExeName() As String
         Get
-            Return Path.GetFileName(Reflection.Assembly.GetEntryAssembly().Location)
+            Return Path.GetFileName(Environment.GetCommandLineArgs()(0))
         End Get
     End Property
 

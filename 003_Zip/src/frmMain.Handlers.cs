@@ -507,7 +507,8 @@ namespace Zip
 
         private void ListView1_ColumnWidthChanged(object sender, ColumnWidthChangedEventArgs e)
         {
-            if (LoadingGUI)
+            // Widths set before the window exists are the designer's, not the user's.
+            if (LoadingGUI || !Created)
             {
                 return;
             }
