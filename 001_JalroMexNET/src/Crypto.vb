@@ -20,7 +20,7 @@ Public Module Crypto
             For i As Integer = 0 To Locations.Length - 1
                 If Mid(StoreMask, i + 1, 1) = "1" Then
                     Dim Store As New X509Store(StoreName.My, Locations(i))
-                    Store.Open(OpenFlags.ReadOnly Or OpenFlags.OpenExistingOnly)
+                    Store.Open(OpenFlags.ReadOnly)
                     For Each Cert As X509Certificate2 In Store.Certificates
                         If IsSignatureEnabledOnly Then
                             Dim Usage As X509KeyUsageExtension = Cert.Extensions.OfType(Of X509KeyUsageExtension)().FirstOrDefault()
@@ -72,13 +72,30 @@ Public Module Crypto
     Public Function DecryptWithCerts(ByVal Data() As Byte) As String
         Dim Enveloped As New CmsEnvelopedData(Data)
         For Each Cert As X509Certificate2 In AllChoosenCerts("11")
-            If Not Cert.HasPrivateKey Then Continue For
+            Dim Key As Security.Cryptography.AsymmetricAlgorithm = If(Cert.HasPrivateKey, Cert.PrivateKey, StoredKey(Cert))
+            If Key Is Nothing Then Continue For
             Dim Recipient As RecipientInformation = Enveloped.GetRecipientInfos().GetFirstRecipient(New RecipientID With {.Issuer = DotNetUtilities.FromX509Certificate(Cert).IssuerDN, .SerialNumber = New Org.BouncyCastle.Math.BigInteger(1, Cert.GetSerialNumber().Reverse().ToArray())})
             If Recipient IsNot Nothing Then
-                Return System.Text.Encoding.UTF8.GetString(Recipient.GetContent(DotNetUtilities.GetKeyPair(Cert.PrivateKey).Private))
+                Return System.Text.Encoding.UTF8.GetString(Recipient.GetContent(DotNetUtilities.GetKeyPair(Key).Private))
             End If
         Next
         Throw New CmsException("No private key in the stores opens this data.")
+    End Function
+
+    ''' <summary>
+    ''' The key in the key container named after the certificate's hash, where Mono's store keeps
+    ''' it (CreateCertificate puts it there); Nothing when there is none.
+    ''' </summary>
+    Private Function StoredKey(ByVal Cert As X509Certificate2) As Security.Cryptography.AsymmetricAlgorithm
+        Try
+            Dim Key As New Security.Cryptography.RSACryptoServiceProvider(New Security.Cryptography.CspParameters With {.KeyContainerName = Cert.Thumbprint, .Flags = Security.Cryptography.CspProviderFlags.UseExistingKey})
+            If Key.ToXmlString(False) = Cert.PublicKey.Key.ToXmlString(False) Then Return Key
+            ' A container made just now holds a new key, not the certificate's: it is dropped.
+            Key.PersistKeyInCsp = False
+            Key.Clear()
+        Catch Ex As Security.Cryptography.CryptographicException
+        End Try
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -99,8 +116,16 @@ Public Module Crypto
         Generator.SetPublicKey(Keys.Public)
         Generator.AddExtension(Org.BouncyCastle.Asn1.X509.X509Extensions.KeyUsage, True, New Org.BouncyCastle.Asn1.X509.KeyUsage(Org.BouncyCastle.Asn1.X509.KeyUsage.DigitalSignature Or Org.BouncyCastle.Asn1.X509.KeyUsage.KeyEncipherment Or Org.BouncyCastle.Asn1.X509.KeyUsage.DataEncipherment))
         Dim Signed As Org.BouncyCastle.X509.X509Certificate = Generator.Generate(New Org.BouncyCastle.Crypto.Operators.Asn1SignatureFactory("SHA256WITHRSA", Keys.Private))
-        Dim Cert As New X509Certificate2(Signed.GetEncoded())
-        Cert.PrivateKey = DotNetUtilities.ToRSA(CType(Keys.Private, Org.BouncyCastle.Crypto.Parameters.RsaPrivateCrtKeyParameters))
+        ' The certificate goes into the store together with its key through a PKCS#12 file.
+        Dim Pfx As Org.BouncyCastle.Pkcs.Pkcs12Store = New Org.BouncyCastle.Pkcs.Pkcs12StoreBuilder().Build()
+        Pfx.SetKeyEntry("key", New Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(Keys.Private), {New Org.BouncyCastle.Pkcs.X509CertificateEntry(Signed)})
+        Dim PfxBytes As New IO.MemoryStream
+        Pfx.Save(PfxBytes, "pfx".ToCharArray(), New SecureRandom)
+        Dim Cert As New X509Certificate2(PfxBytes.ToArray(), "pfx", X509KeyStorageFlags.Exportable Or X509KeyStorageFlags.PersistKeySet Or X509KeyStorageFlags.UserKeySet)
+        ' Mono's store finds a certificate's key in the key container named after its hash.
+        Dim Container As New Security.Cryptography.RSACryptoServiceProvider(New Security.Cryptography.CspParameters With {.KeyContainerName = Cert.Thumbprint})
+        Container.ImportParameters(DotNetUtilities.ToRSAParameters(CType(Keys.Private, Org.BouncyCastle.Crypto.Parameters.RsaPrivateCrtKeyParameters)))
+        Container.PersistKeyInCsp = True
         Dim Store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
         Store.Open(OpenFlags.ReadWrite)
         Store.Add(Cert)

@@ -471,17 +471,33 @@ namespace Zip
             EasyLicensing.ShowLicenseDialog(ref owner);
         }
 
-        private void SelravioWebPageToolStripMenuItem_Click(object sender, EventArgs e) => Process.Start("https://www.selravio.com/");
+        /// <summary>
+        /// Opens the address in the browser. Mono's shell cannot open an address, so on Unix it
+        /// goes to xdg-open.
+        /// </summary>
+        private static void OpenPage(string Address)
+        {
+            if (Environment.OSVersion.Platform == PlatformID.Unix)
+            {
+                Process.Start("xdg-open", Address);
+            }
+            else
+            {
+                Process.Start(Address);
+            }
+        }
 
-        private void SelravioBlogToolStripMenuItem_Click(object sender, EventArgs e) => Process.Start("https://blog.selravio.com/");
+        private void SelravioWebPageToolStripMenuItem_Click(object sender, EventArgs e) => OpenPage("https://www.selravio.com/");
 
-        private void SelravioSecureZIPBlogToolStripMenuItem_Click(object sender, EventArgs e) => Process.Start("https://blog.selravio.com/brirorel/");
+        private void SelravioBlogToolStripMenuItem_Click(object sender, EventArgs e) => OpenPage("https://blog.selravio.com/");
 
-        private void SelravioHarddiskEncryptionToolStripMenuItem_Click(object sender, EventArgs e) => Process.Start("https://www.selravio.com/harddisk-encryption/");
+        private void SelravioSecureZIPBlogToolStripMenuItem_Click(object sender, EventArgs e) => OpenPage("https://blog.selravio.com/brirorel/");
 
-        private void SelravioSmartcardMiddlewareToolStripMenuItem_Click(object sender, EventArgs e) => Process.Start("https://www.selravio.com/smartcard-middleware/");
+        private void SelravioHarddiskEncryptionToolStripMenuItem_Click(object sender, EventArgs e) => OpenPage("https://www.selravio.com/harddisk-encryption/");
 
-        private void DONATEToolStripMenuItem_Click(object sender, EventArgs e) => Process.Start("https://www.selravio.com/donate/");
+        private void SelravioSmartcardMiddlewareToolStripMenuItem_Click(object sender, EventArgs e) => OpenPage("https://www.selravio.com/smartcard-middleware/");
+
+        private void DONATEToolStripMenuItem_Click(object sender, EventArgs e) => OpenPage("https://www.selravio.com/donate/");
 
         // The list, progress and dropped files
 
