@@ -19,15 +19,6 @@ public class CertificateTests : FormTest
         store.Close();
     }
 
-    private string EncryptedArchive(X509Certificate2 Cert)
-    {
-        Form.ExcludePathToolStripMenuItem.PerformClick();
-        string path = NewArchive(MakeFile("secret.txt", "top secret"));
-        Form.EncryptWithCertificate();
-        Form.CloseArchive();
-        return path;
-    }
-
     [Fact]
     public void ACreatedCertificateEncryptsAnArchiveThatThenExtracts()
     {
@@ -35,7 +26,10 @@ public class CertificateTests : FormTest
         try
         {
             Assert.Contains(Crypto.get_AllChoosenCerts("01", true).Cast<X509Certificate2>(), c => c.Thumbprint == cert.Thumbprint);
-            string path = EncryptedArchive(cert);
+            Form.ExcludePathToolStripMenuItem.PerformClick();
+            string path = NewArchive(MakeFile("secret.txt", "top secret"));
+            Form.EncryptWithCertificate();
+            Form.CloseArchive();
             using (ZipFile zip = ZipFile.Read(path))
             {
                 Assert.Equal(EncryptionAlgorithm.WinZipAes256, zip["secret.txt"].Encryption);
@@ -58,14 +52,15 @@ public class CertificateTests : FormTest
     public void AnArchiveForACertificateNotInTheStoresKeepsItsEntries()
     {
         X509Certificate2 cert = Crypto.CreateCertificate("Zip Gone " + Guid.NewGuid());
-        string path;
-        try
+        RemoveFromStore(cert);
+        string path = Path.Combine(Folder, "other.zip");
+        using (ZipFile zip = new ZipFile(path))
         {
-            path = EncryptedArchive(cert);
-        }
-        finally
-        {
-            RemoveFromStore(cert);
+            zip.Password = "random";
+            zip.Encryption = EncryptionAlgorithm.WinZipAes256;
+            zip.AddEntry("secret.txt", "top secret");
+            zip.Comment = Convert.ToBase64String(Crypto.EncryptWithCerts("random", new X509Certificate2Collection(cert)));
+            zip.Save();
         }
         Form.OpenArchive(path);
         Assert.Equal("No certificate in the stores opens this archive", Form.lblFeedback.Text);
