@@ -304,9 +304,12 @@ namespace Zip
 
         private List<string> SelectedNames() => ListView1.SelectedItems.Cast<ListViewItem>().Select(i => i.Text).ToList();
 
+        /// <summary>Where the dialogs start: the last folder used, else the user's documents.</summary>
+        private string StartFolder => CurrentDirectoryCache != "" ? CurrentDirectoryCache : UserFolderCache;
+
         private string ChooseFolder()
         {
-            using FolderBrowserDialog dialog = new FolderBrowserDialog { SelectedPath = CurrentDirectoryCache != "" ? CurrentDirectoryCache : UserFolderCache };
+            using FolderBrowserDialog dialog = new FolderBrowserDialog { SelectedPath = StartFolder };
             return dialog.ShowDialog(this) == DialogResult.OK ? dialog.SelectedPath : null;
         }
 
@@ -345,7 +348,7 @@ namespace Zip
 
         private void mnuFileNew_Click(object sender, EventArgs e)
         {
-            using SaveFileDialog dialog = new SaveFileDialog { Filter = ZipFilter, InitialDirectory = CurrentDirectoryCache != "" ? CurrentDirectoryCache : UserFolderCache };
+            using SaveFileDialog dialog = new SaveFileDialog { Filter = ZipFilter, InitialDirectory = StartFolder };
             if (dialog.ShowDialog(this) == DialogResult.OK)
             {
                 NewArchive(dialog.FileName);
@@ -356,7 +359,7 @@ namespace Zip
 
         private void mnuFileOpen_Click(object sender, EventArgs e)
         {
-            using OpenFileDialog dialog = new OpenFileDialog { Filter = ZipFilter, InitialDirectory = CurrentDirectoryCache != "" ? CurrentDirectoryCache : UserFolderCache };
+            using OpenFileDialog dialog = new OpenFileDialog { Filter = ZipFilter, InitialDirectory = StartFolder };
             if (dialog.ShowDialog(this) == DialogResult.OK)
             {
                 OpenArchive(dialog.FileName);
@@ -377,7 +380,7 @@ namespace Zip
 
         private void mnuActionsAdd_Click(object sender, EventArgs e)
         {
-            using OpenFileDialog dialog = new OpenFileDialog { Multiselect = true, InitialDirectory = CurrentDirectoryCache != "" ? CurrentDirectoryCache : UserFolderCache };
+            using OpenFileDialog dialog = new OpenFileDialog { Multiselect = true, InitialDirectory = StartFolder };
             if (dialog.ShowDialog(this) == DialogResult.OK)
             {
                 CurrentDirectoryCache = Path.GetDirectoryName(dialog.FileNames[0]);

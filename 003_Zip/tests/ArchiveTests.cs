@@ -137,7 +137,6 @@ public class ArchiveTests : FormTest
     {
         Form.ExcludePathToolStripMenuItem.PerformClick();
         string path = NewArchive(MakeFile("plain.txt", "p"));
-        Form.SetPasswordToolStripMenuItem.Enabled = true;
         Form.SetPassword("secret");
         Form.MaximumToolStripMenuItem.PerformClick();
         Assert.True(Form.MaximumToolStripMenuItem.Checked && !Form.MinimumToolStripMenuItem.Checked);

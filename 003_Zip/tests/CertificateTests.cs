@@ -38,7 +38,6 @@ public class CertificateTests : FormTest
 
             Form.OpenArchive(path);
             string output = Path.Combine(Folder, "out");
-            Form.ExtractAllToolStripMenuItem.Enabled = true;
             Form.ExtractEntries(Archive.EntryFileNames, output);
             Assert.Equal("top secret", File.ReadAllText(Path.Combine(output, "secret.txt")));
         }
