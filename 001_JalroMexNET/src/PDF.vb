@@ -731,9 +731,8 @@ Public Class PDF
             If Err.Number = 0 Then
                 ' Commits pending edits and keeps the unencrypted bytes in retval. They are
                 ' reloaded after the stamper has been used up by encryption.
-                ReloadToReader(retval)
-
                 _appendmode = False
+                ReloadToReader(retval)
 
                 ' Applies password encryption with the chosen level and permission mask. In
                 ' PDF terms, the user password opens the document under these permissions and
@@ -784,7 +783,8 @@ Public Class PDF
 
             If Trim(CSVCertPathList) <> "" Then
                 ' Permissions default to a single entry that allows form filling when Perms is
-                ' Nothing or empty. An array supplied by the caller is used as is.
+                ' Nothing or empty. An array supplied by the caller is used as is, unless it has
+                ' fewer entries than certificates: then each certificate gets its first entry.
                 If Perms Is Nothing Then
                     ReDim perms2use(0)
                     perms2use(0) = PdfWriter.ALLOW_FILL_IN
@@ -813,12 +813,12 @@ Public Class PDF
                 Err.Clear()
                 If testCerts.Length > 0 Then
                     If Err.Number = 0 Then
-                        ReloadToReader(retval)
-
                         _appendmode = False
+                        ReloadToReader(retval)
 
                         ' Public-key encryption: the certificates, the permission array and
                         ' the level go to the stamper together. The default level is AES-256.
+                        If perms2use.Length < testCerts.Length Then perms2use = Enumerable.Repeat(perms2use(0), testCerts.Length).ToArray()
                         Stamper.SetEncryption(testCerts, perms2use, enclevel2use)
 
                         Stamper.Writer.CloseStream = False
@@ -896,10 +896,10 @@ Public Class PDF
                 Err.Clear()
                 If testCerts.Length > 0 Then
                     If Err.Number = 0 Then
+                        _appendmode = False
                         ReloadToReader(retval)
 
-                        _appendmode = False
-
+                        If perms2use.Length < testCerts.Length Then perms2use = Enumerable.Repeat(perms2use(0), testCerts.Length).ToArray()
                         Stamper.SetEncryption(testCerts, perms2use, enclevel2use)
                         Stamper.Writer.CloseStream = False
                         Stamper.Close()
@@ -1102,7 +1102,7 @@ Public Class PDF
                                                         End If
                                                     End If
                                                 End If
-                                                If Not IO.File.Exists(Outputfolder + NameToSave) Then
+                                                If Not IO.File.Exists(If(Trim(Outputfolder) = "", Outputfolder_Only + "encrypted_", Outputfolder) + NameToSave) Then
                                                     If Trim(Outputfolder) = "" Then
                                                         IO.File.WriteAllBytes(Outputfolder_Only + "encrypted_" + NameToSave, fulldocbytes)
                                                     Else
@@ -1291,7 +1291,7 @@ Public Class PDF
                                                 End If
                                             End If
 
-                                            If Not IO.File.Exists(Outputfolder + NameToSave) Then
+                                            If Not IO.File.Exists(If(Trim(Outputfolder) = "", Outputfolder_Only + "encrypted_", Outputfolder) + NameToSave) Then
                                                 returnval = True
                                                 If Trim(Outputfolder) = "" Then
                                                     IO.File.WriteAllBytes(Outputfolder_Only + "encrypted_" + NameToSave, fulldocbytes)
@@ -1488,24 +1488,22 @@ Public Class PDF
                                                     If Not filebytes Is Nothing Then
                                                         If filebytes.Length > 0 Then
                                                             If Err.Number = 0 Then
-                                                                ' An entry is added only when both its name
-                                                                ' (case-insensitive, trimmed) and its size differ
-                                                                ' from the last added entry; the first file is
+                                                                ' An entry is skipped only when both its name
+                                                                ' (case-insensitive, trimmed) and its size equal
+                                                                ' those of the last added entry; the first file is
                                                                 ' always added. Example: F and UF both "invoice.xml"
                                                                 ' with 1200 bytes give one entry. Because only the
                                                                 ' last added entry is compared, duplicates further
                                                                 ' apart are kept.
-                                                                If Trim(lastname) = "" Or Not Trim(LCase(lastname)) = Trim(LCase(filename)) Then
-                                                                    If Not filebytes.Length = lastsize Or lastsize = 0 Then
-                                                                        arrC += 1
-                                                                        ' The array grows by one for each accepted file, so
-                                                                        ' its length equals the number of files returned.
-                                                                        ReDim Preserve allret(arrC - 1)
-                                                                        allret(arrC - 1).FileBytes = filebytes
-                                                                        allret(arrC - 1).FileName = filename
-                                                                        lastname = filename
-                                                                        lastsize = filebytes.Length
-                                                                    End If
+                                                                If Trim(lastname) = "" Or Not Trim(LCase(lastname)) = Trim(LCase(filename)) Or Not filebytes.Length = lastsize Then
+                                                                    arrC += 1
+                                                                    ' The array grows by one for each accepted file, so
+                                                                    ' its length equals the number of files returned.
+                                                                    ReDim Preserve allret(arrC - 1)
+                                                                    allret(arrC - 1).FileBytes = filebytes
+                                                                    allret(arrC - 1).FileName = filename
+                                                                    lastname = filename
+                                                                    lastsize = filebytes.Length
                                                                 End If
                                                             End If
                                                         End If

@@ -49,7 +49,7 @@ Friend Module Make
         Dim Keys As BC.AsymmetricCipherKeyPair = Generator.GenerateKeyPair()
         Dim Name As New Org.BouncyCastle.Asn1.X509.X509Name("CN=JalroMex Test")
         Dim CertGenerator As New Org.BouncyCastle.X509.X509V3CertificateGenerator
-        CertGenerator.SetSerialNumber(Org.BouncyCastle.Math.BigInteger.ValueOf(Environment.TickCount And &H7FFFFFFF))
+        CertGenerator.SetSerialNumber(New Org.BouncyCastle.Math.BigInteger(64, New SecureRandom))
         CertGenerator.SetIssuerDN(Name)
         CertGenerator.SetSubjectDN(Name)
         CertGenerator.SetNotBefore(Date.UtcNow.AddDays(-1))

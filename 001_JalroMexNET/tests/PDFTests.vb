@@ -55,27 +55,35 @@ Public Class PDFTests
 
     <Fact>
     Public Sub PasswordEncryptionOpensOnlyWithItsPasswordAndKeepsThePlainDocument()
-        Dim Doc As New PDF(Make.Pdf())
-        Dim Encrypted() As Byte = Doc.PassEncryptedPDFBytes("owner", "user")
-        Assert.False(Make.OpensWith(Encrypted, Nothing))
-        Assert.False(Make.OpensWith(Encrypted, "wrong"))
-        Assert.True(Make.OpensWith(Encrypted, "user"))
-        Assert.True(Make.OpensWith(Doc.PDFFileBytes, Nothing))
+        For Each Doc As PDF In {New PDF(Make.Pdf()), New PDF(Make.Pdf(), "", True)}
+            Dim Encrypted() As Byte = Doc.PassEncryptedPDFBytes("owner", "user")
+            Assert.False(Make.OpensWith(Encrypted, Nothing))
+            Assert.False(Make.OpensWith(Encrypted, "wrong"))
+            Assert.True(Make.OpensWith(Encrypted, "user"))
+            Assert.True(Make.OpensWith(Doc.PDFFileBytes, Nothing))
+        Next
     End Sub
 
     <Fact>
     Public Sub CertificateEncryptionForFilesAndCollections()
-        Dim Key As BC.AsymmetricKeyParameter = Nothing
-        Dim Der() As Byte = Make.Certificate(Key)
-        Dim CertPath As String = Make.File(Der, "test.cer")
-        Dim Doc As New PDF(Make.Pdf())
-        For Each Encrypted() As Byte In {Doc.CertEncryptedPDFBytes(CertPath), Doc.CertEncryptedPDFBytes(New X509Certificate2Collection(New X509Certificate2(Der)))}
-            Assert.False(Make.OpensWith(Encrypted, Nothing))
-            Dim Reader As New PdfReader(New IO.MemoryStream(Encrypted), New Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(Der), Key)
-            Assert.Equal(1, Reader.NumberOfPages)
+        Dim Keys(1) As BC.AsymmetricKeyParameter
+        Dim Ders()() As Byte = {Make.Certificate(Keys(0)), Make.Certificate(Keys(1))}
+        Dim CertPaths() As String = {Make.File(Ders(0), "a.der"), Make.File(Ders(1), "b.pem")}
+        Dim Both As New X509Certificate2Collection({New X509Certificate2(Ders(0)), New X509Certificate2(Ders(1))})
+        For Each Doc As PDF In {New PDF(Make.Pdf()), New PDF(Make.Pdf(), "", True)}
+            For Each Encrypted() As Byte In {Doc.CertEncryptedPDFBytes(CertPaths(0)), Doc.CertEncryptedPDFBytes(New X509Certificate2Collection(New X509Certificate2(Ders(0)))),
+                                             Doc.CertEncryptedPDFBytes(CertPaths(0) & ", " & CertPaths(1)), Doc.CertEncryptedPDFBytes(Both)}
+                Assert.False(Make.OpensWith(Encrypted, Nothing))
+                Dim Reader As New PdfReader(New IO.MemoryStream(Encrypted), New Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(Ders(0)), Keys(0))
+                Assert.Equal(1, Reader.NumberOfPages)
+            Next
+            For Each Encrypted() As Byte In {Doc.CertEncryptedPDFBytes(CertPaths(0) & ", " & CertPaths(1)), Doc.CertEncryptedPDFBytes(Both)}
+                Dim Reader As New PdfReader(New IO.MemoryStream(Encrypted), New Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(Ders(1)), Keys(1))
+                Assert.Equal(1, Reader.NumberOfPages)
+            Next
+            Assert.Null(Doc.CertEncryptedPDFBytes(" "))
+            Assert.True(Make.OpensWith(Doc.PDFFileBytes, Nothing))
         Next
-        Assert.Null(Doc.CertEncryptedPDFBytes(" "))
-        Assert.True(Make.OpensWith(Doc.PDFFileBytes, Nothing))
     End Sub
 
     <Fact>
@@ -94,7 +102,11 @@ Public Class PDFTests
 
         Dim Output As String = Make.Folder()
         Dim Key As BC.AsymmetricKeyParameter = Nothing
-        Dim Certs As New X509Certificate2Collection(New X509Certificate2(Make.Certificate(Key)))
+        Dim Certs As New X509Certificate2Collection({New X509Certificate2(Make.Certificate(Key)), New X509Certificate2(Make.Certificate(Key))})
+        ' An existing "encrypted_" file beside the source is kept when DoOverwrite is False.
+        Doc.EncryptFileListWithPassword(Files, "other", "other", Make.Windows(Source), New PDF.PDFPerms, False)
+        Doc.EncryptFileListWithCertificateList(Files, Certs, Make.Windows(Source), New PDF.PDFPerms, False)
+        Assert.True(Make.OpensWith(IO.File.ReadAllBytes(IO.Path.Combine(Source, "encrypted_a.pdf")), "user"))
         Assert.True(CBool(Doc.EncryptFileListWithCertificateList(Files, Certs, Make.Windows(Output), New PDF.PDFPerms)))
         Assert.False(Make.OpensWith(IO.File.ReadAllBytes(IO.Path.Combine(Output, "a.pdf")), Nothing))
         Assert.False(IO.File.Exists(IO.Path.Combine(Output, "b.pdf")))
@@ -121,6 +133,10 @@ Public Class PDFTests
         Assert.Contains("urn:ferd:pdfa:CrossIndustryDocument:invoice:1p0#", Xmp)
         Assert.Contains("COMFORT", Xmp)
         Assert.Empty(Doc.FileAttachments(Input))
+        Dim SameSize() As PDF.FileAttachment = {New PDF.FileAttachment With {.FileCompletePath = Make.Windows(Make.File(Text.Encoding.UTF8.GetBytes("aaaa"), "one.txt", Folder))},
+                                                New PDF.FileAttachment With {.FileCompletePath = Make.Windows(Make.File(Text.Encoding.UTF8.GetBytes("bbbb"), "two.txt", Folder))}}
+        Assert.True(Doc.AddAttachments2PDF(Input, SameSize, Output, True))
+        Assert.Equal({"one.txt", "two.txt"}, Doc.FileAttachments(Output).Select(Function(A) A.FileName).ToArray())
         Assert.False(Doc.AddAttachments2PDF(Input, Nothing, Output))
     End Sub
 
