@@ -120,7 +120,7 @@ namespace Zip
 
         /// <summary>
         /// Extracts the named entries into Folder. An encrypted entry asks for the password while
-        /// none is set.
+        /// none is set; a wrong one stops the extract and is cleared, so the next extract asks again.
         /// </summary>
         internal void ExtractEntries(IEnumerable<string> Names, string Folder)
         {
@@ -134,7 +134,16 @@ namespace Zip
                 {
                     AZipFile.Password = Interaction.InputBox("Password of " + name, AppTitle);
                 }
-                entry.ExtractWithPassword(Folder, ExtractExistingFileAction.OverwriteSilently, entry.UsesEncryption ? AZipFile.Password : null);
+                try
+                {
+                    entry.ExtractWithPassword(Folder, ExtractExistingFileAction.OverwriteSilently, entry.UsesEncryption ? AZipFile.Password : null);
+                }
+                catch (BadPasswordException)
+                {
+                    AZipFile.Password = null;
+                    lblFeedback.Text = "Wrong password for " + name + ": extract stopped, the next extract asks again";
+                    return;
+                }
             }
             lblFeedback.Text = "Extracted " + names.Count + " file(s) to " + Folder;
         }
@@ -200,7 +209,17 @@ namespace Zip
             foreach (ZipEntry entry in AZipFile.Entries.Where(x => !x.IsDirectory).ToList())
             {
                 MemoryStream data = new MemoryStream();
-                entry.ExtractWithPassword(data, entry.UsesEncryption ? AZipFile.Password : null);
+                try
+                {
+                    entry.ExtractWithPassword(data, entry.UsesEncryption ? AZipFile.Password : null);
+                }
+                catch (BadPasswordException)
+                {
+                    // Entries changed before this one are dropped by opening the archive again.
+                    OpenArchive(mCurrentZip);
+                    lblFeedback.Text = "Wrong or missing password for " + entry.FileName + ": the archive stays as it was";
+                    return;
+                }
                 DateTime modified = entry.LastModified;
                 ZipEntry again = AZipFile.UpdateEntry(entry.FileName, data.ToArray());
                 again.LastModified = modified;
@@ -295,7 +314,7 @@ namespace Zip
 
         private void EnableArchiveActions(bool ArchiveOpen)
         {
-            foreach (ToolStripItem item in new ToolStripItem[] { btnAdd, mnuActionsAdd, AddFolderToolStripMenuItem, btnExtract, mnuActionsExtract, ExtractAllToolStripMenuItem, SetPasswordToolStripMenuItem, EncryptWithCertificateToolStripMenuItem })
+            foreach (ToolStripItem item in new ToolStripItem[] { btnAdd, mnuActionsAdd, AddFolderToolStripMenuItem, btnExtract, mnuActionsExtract, ExtractAllToolStripMenuItem, SetPasswordToolStripMenuItem, EncryptWithCertificateToolStripMenuItem, mnuFileClose })
             {
                 item.Enabled = ArchiveOpen;
             }

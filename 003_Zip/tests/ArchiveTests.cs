@@ -78,8 +78,9 @@ public class ArchiveTests : FormTest
     [Fact]
     public void CloseOnlyWhileOpenAndExit()
     {
-        NewArchive(MakeFile("a.txt", "a"));
         Invoke("FileToolStripMenuItem_DropDownOpening");
+        Assert.False(Form.mnuFileClose.Enabled);
+        NewArchive(MakeFile("a.txt", "a"));
         Assert.True(Form.mnuFileClose.Enabled);
         Form.mnuFileClose.PerformClick();
         Assert.Null(Archive);
@@ -153,6 +154,15 @@ public class ArchiveTests : FormTest
         MemoryStream data = new MemoryStream();
         zip["aes.txt"].ExtractWithPassword(data, "secret");
         Assert.Equal("aes", System.Text.Encoding.UTF8.GetString(data.ToArray()));
+
+        string output = Path.Combine(Folder, "out");
+        Form.SetPassword("wrong");
+        Form.ExtractEntries(new[] { "aes.txt" }, output);
+        Assert.Null(Archive.Password);
+        Assert.StartsWith("Wrong password for aes.txt", Form.lblFeedback.Text);
+        Form.SetPassword("secret");
+        Form.ExtractEntries(new[] { "aes.txt" }, output);
+        Assert.Equal("aes", File.ReadAllText(Path.Combine(output, "aes.txt")));
     }
 
     [Fact]

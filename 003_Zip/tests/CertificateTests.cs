@@ -40,6 +40,22 @@ public class CertificateTests : FormTest
             string output = Path.Combine(Folder, "out");
             Form.ExtractEntries(Archive.EntryFileNames, output);
             Assert.Equal("top secret", File.ReadAllText(Path.Combine(output, "secret.txt")));
+
+            // Without the password of an encrypted entry, nothing changes.
+            string locked = Path.Combine(Folder, "locked.zip");
+            using (ZipFile zip = new ZipFile(locked))
+            {
+                zip.AddEntry("a.txt", "plain");
+                zip.Password = "unknown";
+                zip.AddEntry("b.txt", "locked");
+                zip.Save();
+            }
+            byte[] before = File.ReadAllBytes(locked);
+            Form.OpenArchive(locked);
+            Form.EncryptWithCertificate();
+            Assert.Equal("Wrong or missing password for b.txt: the archive stays as it was", Form.lblFeedback.Text);
+            Assert.Equal(EncryptionAlgorithm.None, Archive["a.txt"].Encryption);
+            Assert.Equal(before, File.ReadAllBytes(locked));
         }
         finally
         {
