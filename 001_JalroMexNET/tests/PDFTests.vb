@@ -71,13 +71,13 @@ Public Class PDFTests
         Dim CertPaths() As String = {Make.File(Ders(0), "a.der"), Make.File(Ders(1), "b.pem")}
         Dim Both As New X509Certificate2Collection({New X509Certificate2(Ders(0)), New X509Certificate2(Ders(1))})
         For Each Doc As PDF In {New PDF(Make.Pdf()), New PDF(Make.Pdf(), "", True)}
-            For Each Encrypted() As Byte In {Doc.CertEncryptedPDFBytes(CertPaths(0)), Doc.CertEncryptedPDFBytes(New X509Certificate2Collection(New X509Certificate2(Ders(0)))),
-                                             Doc.CertEncryptedPDFBytes(CertPaths(0) & ", " & CertPaths(1)), Doc.CertEncryptedPDFBytes(Both)}
+            Dim ForBoth()() As Byte = {Doc.CertEncryptedPDFBytes(CertPaths(0) & ", " & CertPaths(1)), Doc.CertEncryptedPDFBytes(Both)}
+            For Each Encrypted() As Byte In ForBoth.Concat({Doc.CertEncryptedPDFBytes(CertPaths(0)), Doc.CertEncryptedPDFBytes(New X509Certificate2Collection(New X509Certificate2(Ders(0))))})
                 Assert.False(Make.OpensWith(Encrypted, Nothing))
                 Dim Reader As New PdfReader(New IO.MemoryStream(Encrypted), New Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(Ders(0)), Keys(0))
                 Assert.Equal(1, Reader.NumberOfPages)
             Next
-            For Each Encrypted() As Byte In {Doc.CertEncryptedPDFBytes(CertPaths(0) & ", " & CertPaths(1)), Doc.CertEncryptedPDFBytes(Both)}
+            For Each Encrypted() As Byte In ForBoth
                 Dim Reader As New PdfReader(New IO.MemoryStream(Encrypted), New Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(Ders(1)), Keys(1))
                 Assert.Equal(1, Reader.NumberOfPages)
             Next
