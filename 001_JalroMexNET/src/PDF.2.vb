@@ -145,13 +145,17 @@ Imports System.Security.Principal
     End Sub
     ''' <summary>
     ''' Returns True only when a reader and a stamper were both created. Failures never raise. When
-    ''' ForceLiveCycleMode is set, append mode stays on for this object afterwards.
+    ''' ForceLiveCycleMode is set, append mode stays on for this object afterwards. A document
+    ''' loaded earlier is released first, so a failed load leaves the object unloaded.
     ''' </summary>
     Public Function loadPDFFromFile(ByVal PDFPath As String, Optional ByVal OwnwerPass As String = "", Optional ByVal ForceLiveCycleMode As Boolean = False) As Boolean
         On Error Resume Next
         Dim pass() As Byte = New Byte() {}
         Dim prod As String = ""
         Dim auth As Integer = Crypto.CrypterLicenses
+        Dim bAppend As Boolean = Me._appendmode
+        UnloadAll()
+        Me._appendmode = bAppend
         If ForceLiveCycleMode Then
             Me._appendmode = True
         End If
@@ -227,6 +231,9 @@ Imports System.Security.Principal
         On Error Resume Next
         Dim pass() As Byte = New Byte() {}
         Dim prod As String = ""
+        Dim bAppend As Boolean = Me._appendmode
+        UnloadAll()
+        Me._appendmode = bAppend
         If ForceLiveCycleMode Then
             Me._appendmode = True
         End If
@@ -261,7 +268,6 @@ Imports System.Security.Principal
                     Dim inf As Dictionary(Of String, String) = Me.DocReader.Info
                     If inf.Count > 0 Then
                         prod = LCase(inf("Creator"))
-                        prod = ""
                         If prod = "" Or InStr(prod, "itext") > 0 Or InStr(prod, "ised") > 0 Or InStr(prod, "quick pdf") > 0 Then
                             inf("Creator") = "Selravio PDFlib"
                             inf("Creator") = "Selravio PDFlib"
@@ -303,8 +309,8 @@ Imports System.Security.Principal
         End Get
     End Property
     ''' <summary>
-    ''' Returns True only if the file exists after writing. An empty document or an empty name
-    ''' writes nothing.
+    ''' Returns True only if the file was written and exists after writing. An empty document, an
+    ''' empty name, or an existing file with overwrite off writes nothing.
     ''' </summary>
     Public Function WritePDF2File(ByVal Filename As String, Optional ByVal overwrite As Boolean = True) As Boolean
         On Error Resume Next
@@ -318,8 +324,10 @@ Imports System.Security.Principal
                     File.Delete(Filename)
                 End If
             End If
-            File.WriteAllBytes(Filename, bytPDF)
-            WritePDF2File = File.Exists(Filename)
+            If Not File.Exists(Filename) Then
+                File.WriteAllBytes(Filename, bytPDF)
+                WritePDF2File = File.Exists(Filename)
+            End If
         End If
         Err.Clear()
     End Function
@@ -365,11 +373,12 @@ Imports System.Security.Principal
         ' The bytes are captured here, before MemStream is replaced further down, because the
         ' caller's copy is the only one that survives.
         PDFBytes = Me.MemStream.ToArray
-        Me.DocReader = New text.pdf.PdfReader(Me.MemStream)
+        ' The stored owner password opens the bytes again, which stay encrypted in append mode.
+        Me.DocReader = New text.pdf.PdfReader(Me.MemStream, System.Text.Encoding.ASCII.GetBytes(Me._password))
         If Me.DocReader.FileLength > 0 Then
             If Err.Number = 0 Then
-                ' Usage rights are removed here even in append mode, unlike at load time.
-                Me.DocReader.RemoveUsageRights()
+                ' Usage rights are removed here outside append mode, as at load time.
+                If Not Me._appendmode Then Me.DocReader.RemoveUsageRights()
                 Me.MemStream.Close()
                 Me.MemStream.Dispose()
                 Me.MemStream = New MemoryStream
@@ -485,13 +494,14 @@ Imports System.Security.Principal
             Dim bUser() As Byte = ustf8.GetBytes(UserPass)
             Dim bOwner() As Byte = ustf8.GetBytes(OwnerPass)
             Dim bAppend As Boolean = Me._appendmode
+            Dim sPassword As String = Me._password
 
             Err.Clear()
             If Err.Number = 0 Then
                 ' The unencrypted snapshot must be taken before SetEncryption, because it is what
                 ' gets reloaded afterwards.
-                ReloadToReader(ret)
                 Me._appendmode = False
+                ReloadToReader(ret)
                 Me.Stamper.SetEncryption(iEncLevel, UserPass, OwnerPass, iPerms)
                 Me.Stamper.Writer.CloseStream = False
                 Me.Stamper.Close()
@@ -503,14 +513,15 @@ Imports System.Security.Principal
                 UnloadAll()
                 Me._pdfloaded = False
                 Me._appendmode = bAppend
-                loadPDFFromMemory(ret)
+                loadPDFFromMemory(ret, sPassword)
             End If
             Err.Clear()
             Return retFinal
         End Get
     End Property
     ''' <summary>
-    ''' Perms defaults to a single entry of 256 when it is Nothing or empty. Returns Nothing when
+    ''' Perms defaults to a single entry of 256 when it is Nothing or empty, and with fewer entries
+    ''' than certificates each certificate gets its first entry. Returns Nothing when
     ''' the list is blank or yields no certificate. Like the password variant, it leaves the object
     ''' holding the unencrypted document.
     ''' </summary>
@@ -548,8 +559,9 @@ Imports System.Security.Principal
                 ' test guards it.
                 If certs.Length > 0 Then
                     If Err.Number = 0 Then
-                        ReloadToReader(ret)
                         Me._appendmode = False
+                        ReloadToReader(ret)
+                        If iPerms.Length < certs.Length Then iPerms = Enumerable.Repeat(iPerms(0), certs.Length).ToArray()
                         Me.Stamper.SetEncryption(certs, iPerms, iEncLevel)
                         Me.Stamper.Writer.CloseStream = False
                         Me.Stamper.Close()
@@ -570,7 +582,7 @@ Imports System.Security.Principal
                         Me.MemStream = Nothing
                         Me._appendmode = bAppend
                         Me._pdfloaded = False
-                        loadPDFFromMemory(ret)
+                        loadPDFFromMemory(ret, Me._password)
                     End If
                 End If
             End If
@@ -590,6 +602,7 @@ Imports System.Security.Principal
             Dim iPerms() As Integer = New Integer() {}
             Dim iEncLevel As Integer = EncryptionLevel
             Dim bAppend As Boolean = Me._appendmode
+            Dim sPassword As String = Me._password
             If CertCollection.Count > 0 Then
                 If Perms Is Nothing Then
                     ReDim iPerms(0)
@@ -614,8 +627,9 @@ Imports System.Security.Principal
                 ' test guards it.
                 If certs.Length > 0 Then
                     If Err.Number = 0 Then
-                        ReloadToReader(ret)
                         Me._appendmode = False
+                        ReloadToReader(ret)
+                        If iPerms.Length < certs.Length Then iPerms = Enumerable.Repeat(iPerms(0), certs.Length).ToArray()
                         Me.Stamper.SetEncryption(certs, iPerms, iEncLevel)
                         Me.Stamper.Writer.CloseStream = False
                         Me.Stamper.Close()
@@ -625,7 +639,7 @@ Imports System.Security.Principal
                         UnloadAll()
                         Me._appendmode = bAppend
                         Me._pdfloaded = False
-                        loadPDFFromMemory(ret)
+                        loadPDFFromMemory(ret, sPassword)
                     End If
                 End If
             End If
@@ -745,6 +759,9 @@ Imports System.Security.Principal
                                                         EncryptFileListWithCertificateList = True
                                                         File.WriteAllBytes(Outputfolder & sf, pdfbytes)
                                                     End If
+                                                Else
+                                                    ' A Nothing result fails the Length test.
+                                                    bErrors = True
                                                 End If
                                             Else
                                                 bErrors = True
@@ -861,6 +878,8 @@ Imports System.Security.Principal
                                                         EncryptFileListWithPassword = True
                                                         File.WriteAllBytes(Outputfolder & sf, pdfbytes)
                                                     End If
+                                                Else
+                                                    bErrors = True
                                                 End If
                                             Else
                                                 bErrors = True

@@ -273,9 +273,9 @@ Public Class PDF
 
     ''' <summary>
     ''' Opens the PDF at PDFPath, optionally with an owner password, and builds a fresh stamper
-    ''' that writes into a new MemStream. Returns True only when the reader has content. The
-    ''' existing reader is not cleared first, so callers that reuse an instance call UnloadAll
-    ''' before loading, as the batch methods do.
+    ''' that writes into a new MemStream. Returns True only when the reader has content. A
+    ''' document loaded earlier is released first, keeping the instance's append mode, so a
+    ''' failed load leaves the instance unloaded.
     ''' </summary>
     Function loadPDFFromFile(ByVal PDFPath As String, Optional ByVal OwnwerPass As String = "", Optional ByVal ForceLiveCycleMode As Boolean = False) As Boolean
         On Error Resume Next
@@ -297,12 +297,15 @@ Public Class PDF
 
         loadPDFFromFile = False
 
+        Dim apmodeAct As Boolean = _appendmode
+        UnloadAll()
+        _appendmode = apmodeAct
         If ForceLiveCycleMode = True Then _appendmode = True
 
         loadPDFFromFile = False
 
-        ' Nothing is opened for an empty or missing path. avl then keeps whatever it held,
-        ' which is Nothing after UnloadAll, and the method returns False.
+        ' Nothing is opened for an empty or missing path. avl then stays Nothing after the
+        ' UnloadAll above, and the method returns False.
         If PDFPath <> "" Then
             If System.IO.File.Exists(PDFPath) Then
                 If Err.Number = 0 Then
@@ -379,7 +382,7 @@ Public Class PDF
                 End If
 
                 ' The password is stored only once the stamper exists, so a failed load leaves
-                ' the previous value in place.
+                ' it empty.
                 loadPDFFromFile = True
                 _password = OwnwerPass
                 _pdfloaded = True
@@ -395,6 +398,7 @@ Public Class PDF
 
     ''' <summary>
     ''' Same steps as loadPDFFromFile but from bytes, and an empty array creates no reader.
+    ''' A document loaded earlier is released first, as there.
     ''' Unlike the file version, encrypted input does not trigger a second usage-rights removal.
     ''' The result is a Boolean value even though no return type is declared.
     ''' </summary>
@@ -404,12 +408,15 @@ Public Class PDF
         Dim passwordbyte() As Byte = {}
         Dim NewDocTitle As String = ""
 
+        Dim apmodeAct As Boolean = _appendmode
+        UnloadAll()
+        _appendmode = apmodeAct
         If ForceLiveCycleMode = True Then _appendmode = True
 
         loadPDFFromMemory = False
 
         ' If PDFBytes is Nothing, the Length test raises an error and Resume Next enters the
-        ' block. The reader constructor then fails as well, leaving avl as it was.
+        ' block. The reader constructor then fails as well, leaving avl Nothing.
         If PDFBytes.Length > 0 Then
             If OwnwerPass = "" Then
                 avl = New iTextSharp.text.pdf.PdfReader(PDFBytes)
@@ -439,7 +446,6 @@ Public Class PDF
 
                     If docInfo.Count > 0 Then
                         NewDocTitle = LCase(docInfo("Creator"))
-                        NewDocTitle = ""
                         If NewDocTitle = "" Or InStr(NewDocTitle, "itext") > 0 Or InStr(NewDocTitle, "ised") > 0 Or InStr(NewDocTitle, "quick pdf") > 0 Then
                             docInfo("Creator") = "Selravio PDFlib"
 
@@ -497,8 +503,9 @@ Public Class PDF
 
     ''' <summary>
     ''' Writes the current document bytes, which also commits pending edits through
-    ''' PDFFileBytes. Nothing is written when the file name is empty or no bytes came back. The
-    ''' result only says whether a file exists at that path after the write.
+    ''' PDFFileBytes. Nothing is written when the file name is empty, no bytes came back, or the
+    ''' file exists and overwrite is False. The result says whether the file was written and
+    ''' exists at that path after the write.
     ''' </summary>
     Function WritePDF2File(ByVal Filename As String, Optional ByVal overwrite As Boolean = True) As Boolean
         On Error Resume Next
@@ -513,8 +520,10 @@ Public Class PDF
                 If System.IO.File.Exists(Filename) Then System.IO.File.Delete(Filename)
             End If
 
-            System.IO.File.WriteAllBytes(Filename, denn)
-            WritePDF2File = System.IO.File.Exists(Filename)
+            If Not System.IO.File.Exists(Filename) Then
+                System.IO.File.WriteAllBytes(Filename, denn)
+                WritePDF2File = System.IO.File.Exists(Filename)
+            End If
         End If
 
         Err.Clear()
@@ -568,12 +577,13 @@ Public Class PDF
         ' Captures the committed bytes before the stream is handed to the new reader.
         PDFBytes = MemStream.ToArray
 
-        avl = New iTextSharp.text.pdf.PdfReader(MemStream)
+        ' The stored owner password opens the bytes again, which stay encrypted in append mode.
+        avl = New iTextSharp.text.pdf.PdfReader(MemStream, System.Text.Encoding.ASCII.GetBytes(_password))
 
         If avl.FileLength > 0 Then
             If Err.Number = 0 Then
-                ' Usage rights are removed here regardless of append mode.
-                avl.RemoveUsageRights()
+                ' Usage rights are removed here outside append mode, as on load.
+                If _appendmode = False Then avl.RemoveUsageRights()
 
                 ' The reader has already taken the stream's content, so the old stream is
                 ' closed and a fresh one receives the next stamper's output.
@@ -725,6 +735,7 @@ Public Class PDF
             Dim UserPassbyte() As Byte = UTF8UserPass.GetBytes(UserPass)
             Dim OwnerPassByte() As Byte = UTF8UserPass.GetBytes(OwnerPass)
             Dim apmodeAct As Boolean = _appendmode
+            Dim passAct As String = _password
 
             Err.Clear()
 
@@ -749,13 +760,14 @@ Public Class PDF
                 retbytes = MemStream.ToArray
 
                 ' The encrypting stamper cannot be reused, so everything is released. The
-                ' plain bytes in retval are then loaded again, with the saved append mode
-                ' restored first so the reloaded document uses the caller's mode.
+                ' plain bytes in retval are then loaded again with the document's owner
+                ' password, and with the saved append mode restored first so the reloaded
+                ' document uses the caller's mode.
                 UnloadAll()
 
                 _pdfloaded = False
                 _appendmode = apmodeAct
-                loadPDFFromMemory(retval)
+                loadPDFFromMemory(retval, passAct)
 
             End If
 
@@ -845,7 +857,7 @@ Public Class PDF
                         MemStream = Nothing
                         _appendmode = apmodeAct
                         _pdfloaded = False
-                        loadPDFFromMemory(retval)
+                        loadPDFFromMemory(retval, _password)
                     End If
                 End If
             End If
@@ -871,6 +883,7 @@ Public Class PDF
             Dim perms2use() As Integer = {}
             Dim enclevel2use As Integer = EncryptionLevel
             Dim apmodeAct As Boolean = _appendmode
+            Dim passAct As String = _password
 
             If CertCollection.Count > 0 Then
                 If Perms Is Nothing Then
@@ -912,7 +925,7 @@ Public Class PDF
 
                         _appendmode = apmodeAct
                         _pdfloaded = False
-                        loadPDFFromMemory(retval)
+                        loadPDFFromMemory(retval, passAct)
 
                     End If
                 End If
@@ -1023,8 +1036,10 @@ Public Class PDF
                     ' "D:\out" and "a.pdf" become "D:\out\a.pdf".
                     If Right(Outputfolder, 1) <> "\" Then Outputfolder += "\"
                 End If
+                Dim Outputfolder_Chosen As String = Outputfolder
 
                 For Each CurrFile_FullPath In Files
+                    Outputfolder = Outputfolder_Chosen
                     doccounter += 1
                     RaiseEvent EncryptionTick(doccounter)
 
@@ -1048,8 +1063,7 @@ Public Class PDF
                             ' If the target equals the source folder, compared without case,
                             ' the output folder is cleared so the file is saved beside its
                             ' source as "encrypted_" plus the name instead of replacing the
-                            ' input. Outputfolder stays cleared for the rest of the loop, so
-                            ' later files also go beside their own sources with the prefix.
+                            ' input. Each file starts again from the chosen output folder.
                             If LCase(Trim(Outputfolder)) = LCase(Trim(Outputfolder_Only)) Then Outputfolder = ""
 
                             ' After the clearing above, this comparison holds for any file
@@ -1084,7 +1098,8 @@ Public Class PDF
                                         Err.Clear()
                                         ' Err is cleared first: a Nothing result makes the
                                         ' Length test raise, Resume Next enters the block, and
-                                        ' the Err check then skips writing.
+                                        ' the Err check then skips writing and flags the batch
+                                        ' as failed.
                                         If fulldocbytes.Length > 0 Then
                                             If Err.Number = 0 Then
                                                 ' With DoOverwrite, an existing target is deleted
@@ -1111,6 +1126,8 @@ Public Class PDF
 
                                                     returnval = True
                                                 End If
+                                            Else
+                                                ErrorOccured = True
                                             End If
                                         Else
                                             ' An empty result or a failed load flags the batch
@@ -1230,8 +1247,10 @@ Public Class PDF
             If Trim(Outputfolder) <> "" Then
                 If Right(Outputfolder, 1) <> "\" Then Outputfolder += "\"
             End If
+            Dim Outputfolder_Chosen As String = Outputfolder
 
             For Each CurrFile_FullPath In Files
+                Outputfolder = Outputfolder_Chosen
                 doccounter += 1
                 RaiseEvent EncryptionTick(doccounter)
                 If System.IO.File.Exists(CurrFile_FullPath) Then
@@ -1274,8 +1293,9 @@ Public Class PDF
 
                                     Err.Clear()
                                     ' As in the certificate version, a Nothing result is
-                                    ' stopped by the Err check and skips writing, while an
-                                    ' empty result flags the batch as failed.
+                                    ' stopped by the Err check and an empty result by the
+                                    ' Length test; both skip writing and flag the batch as
+                                    ' failed.
                                     If fulldocbytes.Length > 0 Then
                                         If Err.Number = 0 Then
 
@@ -1299,6 +1319,8 @@ Public Class PDF
                                                     IO.File.WriteAllBytes(Outputfolder + NameToSave, fulldocbytes)
                                                 End If
                                             End If
+                                        Else
+                                            ErrorOccured = True
                                         End If
                                     Else
                                         ErrorOccured = True
@@ -1632,7 +1654,9 @@ Public Class PDF
                                                 ' HKEY_CLASSES_ROOT\.gz; if that key is missing, the
                                                 ' error is ignored and the entry stays Nothing.
                                                 chosenextension(CCount) = Split(AttachmentFileList(CCount).FileCompletePath, ".")(UBound(Split(AttachmentFileList(CCount).FileCompletePath, ".")))
-                                                chosencontenttype(CCount) = Registry.ClassesRoot.OpenSubKey("." & chosenextension(CCount), False).GetValue("Content Type")
+                                                Dim ExtensionKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("." & chosenextension(CCount), False)
+                                                chosencontenttype(CCount) = ExtensionKey.GetValue("Content Type")
+                                                ExtensionKey.Close()
                                             Next
 
                                             Dim fileArray(UBound(AttachmentFileList)) As PdfFileSpecification
@@ -1723,8 +1747,8 @@ Public Class PDF
 abortit:
                                     ' Writing goes through WritePDF2File, which commits the
                                     ' stamper, so attachments and metadata reach OutPutPDF.
-                                    ' DoOverWrite only decides whether an existing file is
-                                    ' deleted first.
+                                    ' Without DoOverWrite an existing file is kept and the
+                                    ' result is False.
                                     AddAttachments2PDF = WritePDF2File(OutPutPDF, DoOverWrite)
 
                                 End If

@@ -14,6 +14,9 @@ Public Class PDFTests
         Assert.True(CBool(New PDF().loadPDFFromMemory(Make.Pdf(OwnerPass:="owner"), "owner", True)))
         Assert.False(New PDF().loadPDFFromFile(""))
         Assert.False(New PDF().loadPDFFromFile(Path & ".missing"))
+        Dim Loaded As New PDF(Path)
+        Assert.False(Loaded.loadPDFFromFile(Path & ".missing"))
+        Assert.Empty(Loaded.PDFFileBytes)
         Assert.True(New PDF(Path).PDFFileBytes.Length > 0)
         Assert.True(New PDF(IO.File.ReadAllBytes(Path), "", True).PDFFileBytes.Length > 0)
     End Sub
@@ -40,6 +43,9 @@ Public Class PDFTests
         Assert.Equal("saved", Reader.AcroFields.GetField("name"))
         Assert.Equal("Selravio PDFlib", Reader.Info("Creator"))
         Assert.False(Doc.WritePDF2File(""))
+        IO.File.WriteAllText(Path, "kept")
+        Assert.False(Doc.WritePDF2File(Path, False))
+        Assert.Equal("kept", IO.File.ReadAllText(Path))
     End Sub
 
     <Fact>
@@ -55,7 +61,7 @@ Public Class PDFTests
 
     <Fact>
     Public Sub PasswordEncryptionOpensOnlyWithItsPasswordAndKeepsThePlainDocument()
-        For Each Doc As PDF In {New PDF(Make.Pdf()), New PDF(Make.Pdf(), "", True)}
+        For Each Doc As PDF In {New PDF(Make.Pdf()), New PDF(Make.Pdf(), "", True), New PDF(Make.Pdf(OwnerPass:="first"), "first", True)}
             Dim Encrypted() As Byte = Doc.PassEncryptedPDFBytes("owner", "user")
             Assert.False(Make.OpensWith(Encrypted, Nothing))
             Assert.False(Make.OpensWith(Encrypted, "wrong"))
