@@ -117,6 +117,8 @@ Module StringModule
                         ' The domain is the text after the first @ (up to any second @). Its
                         ' trimmed lowercase form is the grouping key, while the addresses
                         ' themselves are stored untrimmed.
+                        ' An entry without an @ has no domain and is grouped under the empty key.
+                        domain = ""
                         domain = Split(ArrayOfRecipientEmails(i), "@")(1)
                         If collAllRecipients.Contains(LCase(Trim(domain))) = False Then
                             ' The Collection maps each domain key to the index of that domain's

@@ -33,8 +33,9 @@ Friend Module XMP
     End Enum
 
     ''' <summary>
-    ''' Returns Nothing for empty text or for text lacking either '&lt;' or '&gt;'. With XmlResolver
-    ''' set to Nothing, no external DTDs or entities are fetched while parsing.
+    ''' Returns Nothing for empty text, for text lacking either '&lt;' or '&gt;', or for text that does
+    ''' not parse. With XmlResolver set to Nothing, no external DTDs or entities are fetched while
+    ''' parsing.
     ''' </summary>
     Public ReadOnly Property XMLFromString(XMLString As String) As XmlDocument
         Get
@@ -48,6 +49,7 @@ Friend Module XMP
                     XMLFromString = New XmlDocument
                     XMLFromString.XmlResolver = Nothing
                     XMLFromString.LoadXml(XMLString)
+                    If Err().Number <> 0 Then XMLFromString = Nothing
                 End If
             End If
             Err().Clear()
@@ -75,7 +77,8 @@ Friend Module XMP
 
     ''' <summary>
     ''' Loads from a stream rather than a decoded string, so the parser takes the encoding from a
-    ''' byte order mark or the XML declaration. Nothing or an empty array gives Nothing.
+    ''' byte order mark or the XML declaration. Nothing, an empty array or data that does not parse
+    ''' gives Nothing.
     ''' </summary>
     Public ReadOnly Property XMLFromBArray(XMPData As Byte()) As XmlDocument
         Get
@@ -96,6 +99,7 @@ Friend Module XMP
                     XMLFromBArray.XmlResolver = Nothing
                     ms = New IO.MemoryStream(XMPData)
                     XMLFromBArray.Load(ms)
+                    If Err().Number <> 0 Then XMLFromBArray = Nothing
 
                 End If
             End If
@@ -203,10 +207,12 @@ Friend Module XMP
 
         If Metanode.HasChildNodes Then
             If Metanode.ChildNodes.Count > 0 Then
-                Err().Clear()
                 For Each ChildNode In Metanode.ChildNodes
-                    If Err().Number = 0 Then
-                        If LCase(ChildNode.Name) = LCase("rdf:RDF") Or Split(LCase(ChildNode.Name), ":")(1) = RDF Then
+                    ' A name without a prefix, such as #comment, makes the Split raise and Resume
+                    ' Next enter the block. The Err check then skips that child.
+                    Err().Clear()
+                    If LCase(ChildNode.Name) = LCase("rdf:RDF") Or Split(LCase(ChildNode.Name), ":")(1) = RDF Then
+                        If Err().Number = 0 Then
                             Call EditRDFNode(ChildNode, xDoc, XMLString, VersionSTR, ZProfile)
                             Exit For
                         End If
@@ -307,16 +313,24 @@ Friend Module XMP
         If Err().Number = 0 Then
 
             foundpart = False
-            ' Searches each child of rdf:RDF for an element named exactly pdfaid:part. The name is
-            ' compared as written, so a different prefix for the same namespace is not recognised.
+            ' Searches each child of rdf:RDF for an attribute or an element named exactly
+            ' pdfaid:part. The name is compared as written, so a different prefix for the same
+            ' namespace is not recognised.
             For Each ChildNode In RDFNode.ChildNodes
 
                 Err().Clear()
 
+                RDFAttr = Nothing
+                If TypeOf ChildNode Is XmlElement Then RDFAttr = ChildNode.Attributes("pdfaid:part")
+                If RDFAttr IsNot Nothing Then
+                    foundpart = True
+                    If RDFAttr.Value = "1" Or RDFAttr.Value = "2" Then RDFAttr.Value = "3"
+                End If
+
                 If ChildNode.HasChildNodes Then
-                    ' Only children with at least two child nodes are searched. A description
-                    ' holding nothing but a pdfaid:part therefore counts as lacking one.
-                    If ChildNode.ChildNodes.Count > 1 Then
+                    ' Every child with child nodes is searched, also a description holding
+                    ' nothing but a pdfaid:part.
+                    If ChildNode.ChildNodes.Count > 0 Then
                         If Err().Number = 0 Then
                             For Each SNode In ChildNode.ChildNodes
                                 If LCase(Trim(SNode.Name)) = CStr("pdfaid:part") Then
@@ -343,7 +357,7 @@ Friend Module XMP
                 ' The description is built detached and attached to rdf:RDF only once both of its
                 ' children are in place.
                 dPDFAid = xDoc.CreateElement(RDF, "Description", RDFURI)
-                dPDFAid.SetAttribute("about", "")
+                dPDFAid.SetAttribute("about", RDFURI, "")
 
                 ' We include PDF/A extension to XMP to find out PDF standard of the file
                 dPDFAid.SetAttribute("xmlns:pdfaid", "http://www.aiim.org/pdfa/ns/id/")
@@ -368,7 +382,7 @@ Friend Module XMP
 
             ' A new description is created on each call rather than an existing one being reused.
             DescElement = xDoc.CreateElement(RDF, "Description", RDFURI)
-            DescElement.SetAttribute("about", "")
+            DescElement.SetAttribute("about", RDFURI, "")
             ' The zf namespace carries the version: VersionSTR "1p0" gives
             ' urn:ferd:pdfa:CrossIndustryDocument:invoice:1p0#. CreateSchemaNode writes the same
             ' URN into namespaceURI, so the two stay in step.
@@ -483,7 +497,7 @@ Friend Module XMP
         ' The description, schemas element, Bag and li are created detached and joined bottom-up
         ' at the end, so nothing reaches the document before then.
         DescriptionElement = xDoc.CreateElement(RDF, "Description", RDFURI)
-        DescriptionElement.SetAttribute("about", "")
+        DescriptionElement.SetAttribute("about", RDFURI, "")
         DescriptionElement.SetAttribute("xmlns:pdfaExtension", "http://www.aiim.org/pdfa/ns/extension/")
         DescriptionElement.SetAttribute("xmlns:pdfaSchema", CStr(PDFASchemaURI))
         DescriptionElement.SetAttribute("xmlns:pdfaProperty", CStr(PDFAPropertyURI))

@@ -18,6 +18,18 @@ Public Class XMPTests
         Assert.Contains("BASIC", Result)
         Assert.Contains("pdfaExtension:schemas", Result)
         Assert.Contains("<dc:format>application/pdf</dc:format>", Result)
+        Assert.DoesNotContain(" about=", Result)
+    End Sub
+
+    <Fact>
+    Public Sub FindsRdfAfterACommentAndKeepsAnExistingPDFAIdentification()
+        Assert.Contains("<pdfaid:part>3</pdfaid:part>", Add(Replace(Bare, "<rdf:RDF", "<!-- packet --><rdf:RDF"), easyXMP.ZUGFeRDProfile.basic))
+        Dim Id As String = " xmlns:pdfaid=""http://www.aiim.org/pdfa/ns/id/"""
+        Dim AsAttributes As String = Add(Replace(Bare, " xmlns:dc=", Id & " pdfaid:part=""3"" pdfaid:conformance=""B"" xmlns:dc="), easyXMP.ZUGFeRDProfile.basic)
+        Assert.Equal(1, Count(AsAttributes, "pdfaid:part"))
+        Dim LonePart As String = Add(Replace(Bare, "<dc:format>application/pdf</dc:format>", "<pdfaid:part" & Id & ">1</pdfaid:part>"), easyXMP.ZUGFeRDProfile.basic)
+        Assert.Equal(2, Count(LonePart, "pdfaid:part"))
+        Assert.Contains(">3</pdfaid:part>", LonePart)
     End Sub
 
     <Fact>
@@ -37,6 +49,7 @@ Public Class XMPTests
         Assert.Empty(easyXMP.XMP_AddZUGFeRD(Nothing))
         Assert.Empty(easyXMP.XMP_AddZUGFeRD(New Byte() {1, 2, 3}))
         Assert.Empty(easyXMP.XMP_AddZUGFeRD(Text.Encoding.UTF8.GetBytes("this is no xml at all")))
+        Assert.Empty(easyXMP.XMP_AddZUGFeRD(Text.Encoding.UTF8.GetBytes(Bare & Left(Bare, 40))))
     End Sub
 
 End Class
