@@ -1,6 +1,6 @@
 Imports Org.BouncyCastle.Security
 Imports Org.BouncyCastle.X509
-Imports JalroMex.text.pdf
+Imports iTextSharp.text.pdf
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Xml
 Imports Microsoft.VisualBasic
@@ -166,12 +166,12 @@ Imports System.Security.Principal
             If File.Exists(PDFPath) Then
                 If Err.Number = 0 Then
                     If OwnwerPass = "" Then
-                        Me.DocReader = New text.pdf.PdfReader(PDFPath)
+                        Me.DocReader = New iTextSharp.text.pdf.PdfReader(PDFPath)
                     Else
                         ' The owner password is ASCII-encoded, so characters outside ASCII are
                         ' replaced by '?'.
                         pass = System.Text.Encoding.ASCII.GetBytes(OwnwerPass)
-                        Me.DocReader = New text.pdf.PdfReader(PDFPath, pass)
+                        Me.DocReader = New iTextSharp.text.pdf.PdfReader(PDFPath, pass)
                     End If
                 End If
             End If
@@ -193,12 +193,12 @@ Imports System.Security.Principal
                 ' kept and changes are appended after them. That is why usage rights are stripped
                 ' only when not appending.
                 If Not Me._appendmode Then
-                    Me.Stamper = New text.pdf.PdfStamper(Me.DocReader, Me.MemStream)
+                    Me.Stamper = New iTextSharp.text.pdf.PdfStamper(Me.DocReader, Me.MemStream)
                 Else
-                    Me.Stamper = New text.pdf.PdfStamper(Me.DocReader, Me.MemStream, ChrW(0), True)
+                    Me.Stamper = New iTextSharp.text.pdf.PdfStamper(Me.DocReader, Me.MemStream, ChrW(0), True)
                 End If
                 If Not Me._appendmode Then
-                    Dim inf As Dictionary(Of String, String) = Me.DocReader.Info
+                    Dim inf As System.util.INullValueDictionary(Of String, String) = Me.DocReader.Info
                     If inf.Count > 0 Then
                         prod = LCase(inf("Creator"))
                         If prod = "" Or InStr(prod, "itext") > 0 Or InStr(prod, "ised") > 0 Or InStr(prod, "quick pdf") > 0 Then
@@ -240,12 +240,12 @@ Imports System.Security.Principal
         loadPDFFromMemory = False
         If PDFBytes.Length > 0 Then
             If OwnwerPass = "" Then
-                Me.DocReader = New text.pdf.PdfReader(PDFBytes)
+                Me.DocReader = New iTextSharp.text.pdf.PdfReader(PDFBytes)
             Else
                 ' The owner password is ASCII-encoded, so characters outside ASCII are replaced by
                 ' '?'.
                 pass = System.Text.Encoding.ASCII.GetBytes(OwnwerPass)
-                Me.DocReader = New text.pdf.PdfReader(PDFBytes, pass)
+                Me.DocReader = New iTextSharp.text.pdf.PdfReader(PDFBytes, pass)
             End If
         End If
         Err.Clear()
@@ -258,14 +258,14 @@ Imports System.Security.Principal
                 End If
                 Me.MemStream = New MemoryStream
                 If Not Me._appendmode Then
-                    Me.Stamper = New text.pdf.PdfStamper(Me.DocReader, Me.MemStream)
+                    Me.Stamper = New iTextSharp.text.pdf.PdfStamper(Me.DocReader, Me.MemStream)
                 Else
                     ' Append mode keeps the original bytes and adds changes as an incremental
                     ' update.
-                    Me.Stamper = New text.pdf.PdfStamper(Me.DocReader, Me.MemStream, ChrW(0), True)
+                    Me.Stamper = New iTextSharp.text.pdf.PdfStamper(Me.DocReader, Me.MemStream, ChrW(0), True)
                 End If
                 If Not Me._appendmode Then
-                    Dim inf As Dictionary(Of String, String) = Me.DocReader.Info
+                    Dim inf As System.util.INullValueDictionary(Of String, String) = Me.DocReader.Info
                     If inf.Count > 0 Then
                         prod = LCase(inf("Creator"))
                         If prod = "" Or InStr(prod, "itext") > 0 Or InStr(prod, "ised") > 0 Or InStr(prod, "quick pdf") > 0 Then
@@ -342,7 +342,7 @@ Imports System.Security.Principal
         Dim prod As String = ""
         Dim auth As Integer = 0
         If Not Me._appendmode Then
-            Dim inf As Dictionary(Of String, String) = Me.DocReader.Info
+            Dim inf As System.util.INullValueDictionary(Of String, String) = Me.DocReader.Info
             If inf.Count > 0 Then
                 prod = LCase(inf("Creator"))
                 If prod = "" Or InStr(prod, "itext") > 0 Or InStr(prod, "ised") > 0 Or InStr(prod, "quick pdf") > 0 Then
@@ -374,7 +374,7 @@ Imports System.Security.Principal
         ' caller's copy is the only one that survives.
         PDFBytes = Me.MemStream.ToArray
         ' The stored owner password opens the bytes again, which stay encrypted in append mode.
-        Me.DocReader = New text.pdf.PdfReader(Me.MemStream, System.Text.Encoding.ASCII.GetBytes(Me._password))
+        Me.DocReader = New iTextSharp.text.pdf.PdfReader(Me.MemStream, System.Text.Encoding.ASCII.GetBytes(Me._password))
         If Me.DocReader.FileLength > 0 Then
             If Err.Number = 0 Then
                 ' Usage rights are removed here outside append mode, as at load time.
@@ -383,9 +383,9 @@ Imports System.Security.Principal
                 Me.MemStream.Dispose()
                 Me.MemStream = New MemoryStream
                 If Not Me._appendmode Then
-                    Me.Stamper = New text.pdf.PdfStamper(Me.DocReader, Me.MemStream)
+                    Me.Stamper = New iTextSharp.text.pdf.PdfStamper(Me.DocReader, Me.MemStream)
                 Else
-                    Me.Stamper = New text.pdf.PdfStamper(Me.DocReader, Me.MemStream, ChrW(0), True)
+                    Me.Stamper = New iTextSharp.text.pdf.PdfStamper(Me.DocReader, Me.MemStream, ChrW(0), True)
                 End If
                 Me._pdfloaded = True
             End If
@@ -412,7 +412,7 @@ Imports System.Security.Principal
     Public Property TextField(ByVal FieldName As String) As String
         Get
             On Error Resume Next
-            Dim acrof As text.pdf.AcroFields = Me.Stamper.AcroFields
+            Dim acrof As iTextSharp.text.pdf.AcroFields = Me.Stamper.AcroFields
             If acrof.Fields.Count > 0 Then
                 If acrof.GetFieldType(FieldName) = 4 Then
                     Return acrof.GetField(FieldName)
@@ -423,7 +423,7 @@ Imports System.Security.Principal
         Set(ByVal value As String)
             On Error Resume Next
             Dim xf As String = ""
-            Dim acrof As text.pdf.AcroFields = Me.Stamper.AcroFields
+            Dim acrof As iTextSharp.text.pdf.AcroFields = Me.Stamper.AcroFields
             Dim bXFADone As Boolean = False
             ' The XFA dataset is tried first. When its node is found and set, the AcroForm field
             ' is left untouched, so the two can hold different values.

@@ -8,7 +8,7 @@ Imports Org.BouncyCastle.X509
 Imports Microsoft.Win32
 
 ''' <summary>
-''' Wraps one PDF at a time. A reader (avl) feeds a stamper that writes into an in-memory
+''' Wraps one PDF at a time. A reader (DocReader) feeds a stamper that writes into an in-memory
 ''' stream, and every editing member works on that stamper until the bytes are taken out. The
 ''' class is marked visible to COM so COM clients can call the same members. Nearly every member
 ''' runs under On Error Resume Next, so failures show up as False, Nothing or empty results
@@ -58,7 +58,7 @@ Public Class PDF
     ''' Reader for the loaded document. Every load and every ReloadToReader replaces it, and
     ''' UnloadAll sets it to Nothing.
     ''' </summary>
-    Private avl As iTextSharp.text.pdf.PdfReader
+    Private DocReader As iTextSharp.text.pdf.PdfReader
     ''' <summary>
     ''' Stamper that applies all edits (metadata, form fields, flattening, attachments,
     ''' encryption) to the reader's document. It writes the result into MemStream when it is
@@ -112,18 +112,18 @@ Public Class PDF
         _password = ""
         _pdfloaded = False
 
-        avl.Dispose()
+        DocReader.Dispose()
         MemStream.Dispose()
         Stamper.Dispose()
         Stamper.Close()
-        avl.Close()
+        DocReader.Close()
         MemStream.Close()
-        avl.Dispose()
+        DocReader.Dispose()
         MemStream.Dispose()
         Stamper.Dispose()
         ' Clearing the references makes the next load start from Nothing. loadPDFFromFile
-        ' relies on this, because it tests avl even when no new reader was created.
-        avl = Nothing
+        ' relies on this, because it tests DocReader even when no new reader was created.
+        DocReader = Nothing
         Stamper = Nothing
         MemStream = Nothing
 
@@ -304,19 +304,19 @@ Public Class PDF
 
         loadPDFFromFile = False
 
-        ' Nothing is opened for an empty or missing path. avl then stays Nothing after the
+        ' Nothing is opened for an empty or missing path. DocReader then stays Nothing after the
         ' UnloadAll above, and the method returns False.
         If PDFPath <> "" Then
             If System.IO.File.Exists(PDFPath) Then
                 If Err.Number = 0 Then
                     If OwnwerPass = "" Then
-                        avl = New iTextSharp.text.pdf.PdfReader(PDFPath)
+                        DocReader = New iTextSharp.text.pdf.PdfReader(PDFPath)
                     Else
                         ' The owner password is converted with ASCII encoding, so any
                         ' character outside ASCII is replaced with a question mark before the
                         ' reader sees it.
                         passwordbyte = System.Text.Encoding.ASCII.GetBytes(OwnwerPass)
-                        avl = New iTextSharp.text.pdf.PdfReader(PDFPath, passwordbyte)
+                        DocReader = New iTextSharp.text.pdf.PdfReader(PDFPath, passwordbyte)
 
                     End If
                 End If
@@ -324,32 +324,32 @@ Public Class PDF
         End If
 
 
-        ' Err is cleared so the check below reflects only this condition. If avl is Nothing,
+        ' Err is cleared so the check below reflects only this condition. If DocReader is Nothing,
         ' the FileLength test raises an error and Resume Next continues inside the If block;
         ' the Err.Number check is what keeps that case out.
         Err.Clear()
-        If avl.FileLength > 0 Then
+        If DocReader.FileLength > 0 Then
             If Err.Number = 0 Then
                 ' Outside append mode, usage rights are stripped, because the stamper below
                 ' rewrites the whole file instead of appending to it.
-                If avl.HasUsageRights And _appendmode = False Then
-                    avl.RemoveUsageRights()
+                If DocReader.HasUsageRights And _appendmode = False Then
+                    DocReader.RemoveUsageRights()
                 End If
                 ' Encrypted input gets the same removal outside append mode.
-                If avl.IsEncrypted And _appendmode = False Then
-                    avl.RemoveUsageRights()
+                If DocReader.IsEncrypted And _appendmode = False Then
+                    DocReader.RemoveUsageRights()
                 End If
 
                 ' A new stream and stamper are made for every load. The stamper writes nothing
                 ' until ReloadToReader or an encryption member closes it.
                 MemStream = New IO.MemoryStream
                 If _appendmode = False Then
-                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(DocReader, MemStream)
                 Else
                     ' The four-argument form passes a null version character, which keeps the
                     ' source PDF version, and True for append. The output is then the original
                     ' bytes followed by an incremental update.
-                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream, ControlChars.NullChar, True)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(DocReader, MemStream, ControlChars.NullChar, True)
                 End If
 
                 ' Outside append mode, the Creator and Producer entries are replaced with a
@@ -357,7 +357,7 @@ Public Class PDF
                 ' compared in lower case. In append mode the info dictionary is left
                 ' untouched.
                 If _appendmode = False Then
-                    Dim docInfo As System.util.INullValueDictionary(Of String, String) = avl.Info
+                    Dim docInfo As System.util.INullValueDictionary(Of String, String) = DocReader.Info
 
                     If docInfo.Count > 0 Then
                         NewDocTitle = LCase(docInfo("Creator"))
@@ -416,33 +416,33 @@ Public Class PDF
         loadPDFFromMemory = False
 
         ' If PDFBytes is Nothing, the Length test raises an error and Resume Next enters the
-        ' block. The reader constructor then fails as well, leaving avl Nothing.
+        ' block. The reader constructor then fails as well, leaving DocReader Nothing.
         If PDFBytes.Length > 0 Then
             If OwnwerPass = "" Then
-                avl = New iTextSharp.text.pdf.PdfReader(PDFBytes)
+                DocReader = New iTextSharp.text.pdf.PdfReader(PDFBytes)
             Else
                 passwordbyte = System.Text.Encoding.ASCII.GetBytes(OwnwerPass)
-                avl = New iTextSharp.text.pdf.PdfReader(PDFBytes, passwordbyte)
+                DocReader = New iTextSharp.text.pdf.PdfReader(PDFBytes, passwordbyte)
             End If
         End If
 
         Err.Clear()
-        If avl.FileLength > 0 Then
+        If DocReader.FileLength > 0 Then
             If Err.Number = 0 Then
-                If avl.HasUsageRights And _appendmode = False Then
-                    avl.RemoveUsageRights()
+                If DocReader.HasUsageRights And _appendmode = False Then
+                    DocReader.RemoveUsageRights()
                 End If
 
                 MemStream = New IO.MemoryStream
 
                 If _appendmode = False Then
-                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(DocReader, MemStream)
                 Else
-                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream, ControlChars.NullChar, True)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(DocReader, MemStream, ControlChars.NullChar, True)
                 End If
 
                 If _appendmode = False Then
-                    Dim docInfo As System.util.INullValueDictionary(Of String, String) = avl.Info
+                    Dim docInfo As System.util.INullValueDictionary(Of String, String) = DocReader.Info
 
                     If docInfo.Count > 0 Then
                         NewDocTitle = LCase(docInfo("Creator"))
@@ -510,18 +510,18 @@ Public Class PDF
     Function WritePDF2File(ByVal Filename As String, Optional ByVal overwrite As Boolean = True) As Boolean
         On Error Resume Next
 
-        Dim denn() As Byte = PDFFileBytes
+        Dim DocBytes() As Byte = PDFFileBytes
 
         WritePDF2File = False
 
-        If Filename <> "" And denn.Length > 0 Then
+        If Filename <> "" And DocBytes.Length > 0 Then
 
             If overwrite Then
                 If System.IO.File.Exists(Filename) Then System.IO.File.Delete(Filename)
             End If
 
             If Not System.IO.File.Exists(Filename) Then
-                System.IO.File.WriteAllBytes(Filename, denn)
+                System.IO.File.WriteAllBytes(Filename, DocBytes)
                 WritePDF2File = System.IO.File.Exists(Filename)
             End If
         End If
@@ -542,7 +542,7 @@ Public Class PDF
         Dim NewDocTitle As String = ""
 
         If _appendmode = False Then
-            Dim docInfo As System.util.INullValueDictionary(Of String, String) = avl.Info
+            Dim docInfo As System.util.INullValueDictionary(Of String, String) = DocReader.Info
 
             If docInfo.Count > 0 Then
                 NewDocTitle = LCase(docInfo("Creator"))
@@ -570,20 +570,20 @@ Public Class PDF
         MemStream.Flush()
         ' Rewinding makes the new reader read the stream from its first byte.
         MemStream.Position = 0
-        avl.Close()
-        avl.Dispose()
-        avl = Nothing
+        DocReader.Close()
+        DocReader.Dispose()
+        DocReader = Nothing
         _pdfloaded = False
         ' Captures the committed bytes before the stream is handed to the new reader.
         PDFBytes = MemStream.ToArray
 
         ' The stored owner password opens the bytes again, which stay encrypted in append mode.
-        avl = New iTextSharp.text.pdf.PdfReader(MemStream, System.Text.Encoding.ASCII.GetBytes(_password))
+        DocReader = New iTextSharp.text.pdf.PdfReader(MemStream, System.Text.Encoding.ASCII.GetBytes(_password))
 
-        If avl.FileLength > 0 Then
+        If DocReader.FileLength > 0 Then
             If Err.Number = 0 Then
                 ' Usage rights are removed here outside append mode, as on load.
-                If _appendmode = False Then avl.RemoveUsageRights()
+                If _appendmode = False Then DocReader.RemoveUsageRights()
 
                 ' The reader has already taken the stream's content, so the old stream is
                 ' closed and a fresh one receives the next stamper's output.
@@ -591,9 +591,9 @@ Public Class PDF
                 MemStream.Dispose()
                 MemStream = New IO.MemoryStream
                 If _appendmode = False Then
-                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(DocReader, MemStream)
                 Else
-                    Stamper = New iTextSharp.text.pdf.PdfStamper(avl, MemStream, ControlChars.NullChar, True)
+                    Stamper = New iTextSharp.text.pdf.PdfStamper(DocReader, MemStream, ControlChars.NullChar, True)
                 End If
                 _pdfloaded = True
             End If
@@ -843,16 +843,16 @@ Public Class PDF
                         ' Same release steps as UnloadAll, except that _password is not reset
                         ' here. The saved append mode is then restored before retval is
                         ' reloaded.
-                        avl.Dispose()
+                        DocReader.Dispose()
                         MemStream.Dispose()
                         Stamper.Dispose()
                         Stamper.Close()
-                        avl.Close()
+                        DocReader.Close()
                         MemStream.Close()
-                        avl.Dispose()
+                        DocReader.Dispose()
                         MemStream.Dispose()
                         Stamper.Dispose()
-                        avl = Nothing
+                        DocReader = Nothing
                         Stamper = Nothing
                         MemStream = Nothing
                         _appendmode = apmodeAct
@@ -1080,7 +1080,7 @@ Public Class PDF
                                     ' Free edition without the drive: documents with more than
                                     ' one page are skipped after a modal message box and are
                                     ' not counted as errors.
-                                    If UnlicensedEncrypt = True And avl.NumberOfPages > 1 And HasGemaltoDrive() = False Then
+                                    If UnlicensedEncrypt = True And DocReader.NumberOfPages > 1 And HasGemaltoDrive() = False Then
                                         MsgBox("Only one page per document allowed in free edition!", MsgBoxStyle.SystemModal Or MsgBoxStyle.Information, "Licensing")
                                     Else
                                         _appendmode = False
@@ -1276,7 +1276,7 @@ Public Class PDF
                             fulldocbytes = Nothing
 
                             If loadPDFFromFile(CurrFile_FullPath) = True Then
-                                If UnlicensedEncrypt = True And avl.NumberOfPages > 1 And HasGemaltoDrive() = False Then
+                                If UnlicensedEncrypt = True And DocReader.NumberOfPages > 1 And HasGemaltoDrive() = False Then
                                     MsgBox("Only one page per document allowed in free edition!", MsgBoxStyle.SystemModal Or MsgBoxStyle.Information, "Licensing")
                                 Else
 
@@ -1358,11 +1358,11 @@ Public Class PDF
         Get
             On Error Resume Next
 
-            Dim newDGbc As PDFBarcode = New PDFBarcode
+            Dim newBarcode As PDFBarcode = New PDFBarcode
 
-            Dim result() As Byte = newDGbc.NewDocumentBA(X, Y)
+            Dim result() As Byte = newBarcode.NewDocumentBA(X, Y)
 
-            newDGbc = Nothing
+            newBarcode = Nothing
 
             NewDocumentBA = result
 
@@ -1377,10 +1377,10 @@ Public Class PDF
         Get
             On Error Resume Next
 
-            Dim newDGbc As PDFBarcode = New PDFBarcode
-            Dim result As IO.MemoryStream = newDGbc.NewDocument(X, Y)
+            Dim newBarcode As PDFBarcode = New PDFBarcode
+            Dim result As IO.MemoryStream = newBarcode.NewDocument(X, Y)
 
-            newDGbc = Nothing
+            newBarcode = Nothing
 
             NewDocument = result
 
@@ -1395,11 +1395,11 @@ Public Class PDF
     Public Function BarCodeImageBA(Optional ByVal Content As String = "Selravio", Optional ByRef X As Single = 0, Optional ByRef Y As Single = 0) As Byte()
         On Error Resume Next
 
-        Dim newDGbc As PDFBarcode = New PDFBarcode
+        Dim newBarcode As PDFBarcode = New PDFBarcode
 
-        Dim result() As Byte = newDGbc.BarCodeImageBA(Content, X, Y, True)
+        Dim result() As Byte = newBarcode.BarCodeImageBA(Content, X, Y, True)
 
-        newDGbc = Nothing
+        newBarcode = Nothing
 
         BarCodeImageBA = result
 
@@ -1413,10 +1413,10 @@ Public Class PDF
     Public Function BarCodeImage(Optional ByVal Content As String = "Selravio", Optional ByRef X As Single = 0, Optional ByRef Y As Single = 0) As IO.MemoryStream
         On Error Resume Next
 
-        Dim newDGbc As PDFBarcode = New PDFBarcode
-        Dim result As IO.MemoryStream = newDGbc.BarCodeImage(Content, X, Y, True)
+        Dim newBarcode As PDFBarcode = New PDFBarcode
+        Dim result As IO.MemoryStream = newBarcode.BarCodeImage(Content, X, Y, True)
 
-        newDGbc = Nothing
+        newBarcode = Nothing
 
         BarCodeImage = result
 
@@ -1468,9 +1468,9 @@ Public Class PDF
 
                         ' A document with no pages is treated like a failed load and yields an
                         ' empty array.
-                        If avl.FileLength > 0 And avl.NumberOfPages > 0 Then
+                        If DocReader.FileLength > 0 And DocReader.NumberOfPages > 0 Then
                             If Err.Number = 0 Then
-                                pdfcatalog = avl.Catalog
+                                pdfcatalog = DocReader.Catalog
 
                                 'navigate down to catalog/namestree/embeddedfiles
                                 namesdic = pdfcatalog.GetAsDict(PdfName.NAMES)
@@ -1607,11 +1607,9 @@ Public Class PDF
         Dim CCount As Integer = 0
         Dim xmBytes() As Byte = {}
         Dim cfBytes() As Byte = {}
-        Dim NewPDFPre As PdfArray = Nothing
+        Dim AFArray As PdfArray = Nothing
         Dim EmbDate As PdfDictionary = Nothing
         Dim RelationModel As PdfName = Nothing
-        Dim confiledatey As String = ""
-        Dim AttLen As Integer = 0
 
         Dim chosenextension() As String = {}
         Dim chosencontenttype() As String = {}
@@ -1691,19 +1689,19 @@ Public Class PDF
                                                 Stamper.Writer.AddFileAttachment(AttachmentFileList(CCount).FileCommentOrName, fileArray(CCount))
                                             Next
 
-                                            NewPDFPre = New PdfArray()
+                                            AFArray = New PdfArray()
 
                                             ' The catalog's AF array gets an indirect reference
                                             ' to each file specification, in list order, so each
                                             ' attachment appears both in the name tree and in
                                             ' AF.
                                             For CCount = 0 To UBound(AttachmentFileList)
-                                                NewPDFPre.Add(fileArray(CCount).Reference)
+                                                AFArray.Add(fileArray(CCount).Reference)
                                             Next
 
                                             RelationModel = New PdfName("AF")
 
-                                            avl.Catalog.Put(RelationModel, NewPDFPre)
+                                            DocReader.Catalog.Put(RelationModel, AFArray)
 
                                             ' Adding ZugFer-D related Metadata
                                             If (ZugFerdProfile > -1 And ZugFerdProfile < 3) Then
@@ -1715,7 +1713,7 @@ Public Class PDF
                                                 ' before or after the change, the metadata update is
                                                 ' skipped and the file is still written with its
                                                 ' attachments.
-                                                xmBytes = avl.Metadata
+                                                xmBytes = DocReader.Metadata
                                                 If xmBytes Is Nothing Then
                                                     GoTo abortit
                                                 End If
