@@ -16,13 +16,12 @@ Module StringModule
             On Error Resume Next
 
             CapitalizeWords = Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(Inputstr)
-            Err().Clear()
+            Err.Clear()
         End Function
 
         Friend Shared Sub RemoveDuplicatesOfCSR(ByRef CommaSeperatedList As String)
             On Error Resume Next
 
-            Dim tmpcsr As String = CommaSeperatedList
             Dim tmpresult As String = CommaSeperatedList
             Dim ArrayOfStrings() As String = New String() {}
             Dim i As Integer = 0
@@ -50,7 +49,7 @@ Module StringModule
                         If sBuffer = "" Then
                             sBuffer = HashSetOfStrings(i)
                         Else
-                            sBuffer = CStr(sBuffer + "," + HashSetOfStrings(i))
+                            sBuffer = sBuffer + "," + HashSetOfStrings(i)
                         End If
                     Next
                 End If
@@ -62,7 +61,7 @@ Module StringModule
             ' untouched.
             If sBuffer <> "" Then CommaSeperatedList = sBuffer
 
-            Err().Clear()
+            Err.Clear()
         End Sub
 
     End Class
@@ -130,7 +129,7 @@ Module StringModule
                             c = c + 1
                         Else
                             ii = collAllRecipients(LCase(Trim(domain)))
-                            SortedList(ii) = CStr(SortedList(ii) & "," & ArrayOfRecipientEmails(i))
+                            SortedList(ii) = SortedList(ii) & "," & ArrayOfRecipientEmails(i)
                         End If
                     Next
                 Else
@@ -144,7 +143,7 @@ Module StringModule
         End If
 
         SortRecipientListIntoArray = SortedList
-        Err().Clear()
+        Err.Clear()
     End Function
 
 End Module
@@ -165,13 +164,13 @@ Public Module ReguEx
             On Error Resume Next
             Dim matchResults As MatchCollection = Nothing
             PatternExist = False
-            Err().Clear()
+            Err.Clear()
 
             matchResults = Regex.Matches(InputText, Pattern, RegexOptions.IgnoreCase)
             If matchResults Is Nothing Then Exit Property
 
             If matchResults.Count > 0 Then
-                If Err().Number = 0 Then PatternExist = True
+                If Err.Number = 0 Then PatternExist = True
             End If
         End Get
     End Property

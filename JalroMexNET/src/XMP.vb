@@ -49,10 +49,10 @@ Friend Module XMP
                     XMLFromString = New XmlDocument
                     XMLFromString.XmlResolver = Nothing
                     XMLFromString.LoadXml(XMLString)
-                    If Err().Number <> 0 Then XMLFromString = Nothing
+                    If Err.Number <> 0 Then XMLFromString = Nothing
                 End If
             End If
-            Err().Clear()
+            Err.Clear()
         End Get
     End Property
 
@@ -71,7 +71,7 @@ Friend Module XMP
                     XMLFromFile = XMLFromString(IO.File.ReadAllText(FilePath))
                 End If
             End If
-            Err().Clear()
+            Err.Clear()
         End Get
     End Property
 
@@ -83,28 +83,25 @@ Friend Module XMP
     Public ReadOnly Property XMLFromBArray(XMPData As Byte()) As XmlDocument
         Get
             On Error Resume Next
-            Dim XMPDataTMP() As Byte = New Byte() {}
             XMLFromBArray = Nothing
             Dim ms As IO.MemoryStream = Nothing
-            Dim XMPMetaNode As Xml.XmlNode = Nothing
 
-            Array.Resize(XMPDataTMP, 0)
             If XMPData Is Nothing Then Exit Property
-            Err().Clear()
+            Err.Clear()
 
             If XMPData.Length > 0 Then
-                If Err().Number = 0 Then
+                If Err.Number = 0 Then
 
                     XMLFromBArray = New Xml.XmlDocument
                     XMLFromBArray.XmlResolver = Nothing
                     ms = New IO.MemoryStream(XMPData)
                     XMLFromBArray.Load(ms)
-                    If Err().Number <> 0 Then XMLFromBArray = Nothing
+                    If Err.Number <> 0 Then XMLFromBArray = Nothing
 
                 End If
             End If
             ms = Nothing
-            Err().Clear()
+            Err.Clear()
         End Get
     End Property
 
@@ -117,7 +114,7 @@ Friend Module XMP
         Dim xmpf As String = "c:\xmpsimple.xml"
         Dim b() As Byte = IO.File.ReadAllBytes(xmpf)
         Dim p() As Byte = XMP_AddZUGFeRD(b, ZUGFeRDProfile.basic)
-        Err().Clear()
+        Err.Clear()
     End Sub
 
     ''' <summary>
@@ -149,7 +146,7 @@ Friend Module XMP
 
         If doc.HasChildNodes Then
             If doc.ChildNodes.Count > 0 Then
-                If Err().Number = 0 Then
+                If Err.Number = 0 Then
 
                     ' Visits the document's top-level nodes, such as the declaration, processing
                     ' instructions and the root element. Only nodes that have children can match.
@@ -162,9 +159,9 @@ Friend Module XMP
                         If Trim(innerXML) <> "" Then XMPDataSTR = innerXML
 
 
-                        Err().Clear()
+                        Err.Clear()
                         If cNode.HasChildNodes Then
-                            If Err().Number = 0 Then
+                            If Err.Number = 0 Then
                                 ' Accepts the exact name x:xmpmeta or any prefix with the local
                                 ' name xmpmeta. Exit For ensures only the first such element is
                                 ' edited.
@@ -203,16 +200,16 @@ Friend Module XMP
         On Error Resume Next
         Dim ChildNode As XmlNode = Nothing
         If Metanode Is Nothing Then Exit Sub
-        Err().Clear()
+        Err.Clear()
 
         If Metanode.HasChildNodes Then
             If Metanode.ChildNodes.Count > 0 Then
                 For Each ChildNode In Metanode.ChildNodes
                     ' A name without a prefix, such as #comment, makes the Split raise and Resume
                     ' Next enter the block. The Err check then skips that child.
-                    Err().Clear()
+                    Err.Clear()
                     If LCase(ChildNode.Name) = LCase("rdf:RDF") Or Split(LCase(ChildNode.Name), ":")(1) = RDF Then
-                        If Err().Number = 0 Then
+                        If Err.Number = 0 Then
                             Call EditRDFNode(ChildNode, xDoc, XMLString, VersionSTR, ZProfile)
                             Exit For
                         End If
@@ -220,7 +217,7 @@ Friend Module XMP
                 Next
             End If
         End If
-        Err().Clear()
+        Err.Clear()
     End Sub
 
     ''' <summary>
@@ -291,7 +288,6 @@ Friend Module XMP
         On Error Resume Next
         Dim ChildNode As XmlNode = Nothing
         Dim RDFAttr As XmlAttribute = Nothing
-        Dim tmpstr As String = ""
         Dim DescElement As XmlElement = Nothing
         Dim PositionVal As Boolean = False
         Dim i As Integer = 0
@@ -310,7 +306,7 @@ Friend Module XMP
 
 
 
-        If Err().Number = 0 Then
+        If Err.Number = 0 Then
 
             foundpart = False
             ' Searches each child of rdf:RDF for an attribute or an element named exactly
@@ -318,7 +314,7 @@ Friend Module XMP
             ' namespace is not recognised.
             For Each ChildNode In RDFNode.ChildNodes
 
-                Err().Clear()
+                Err.Clear()
 
                 RDFAttr = Nothing
                 If TypeOf ChildNode Is XmlElement Then RDFAttr = ChildNode.Attributes("pdfaid:part")
@@ -331,9 +327,9 @@ Friend Module XMP
                     ' Every child with child nodes is searched, also a description holding
                     ' nothing but a pdfaid:part.
                     If ChildNode.ChildNodes.Count > 0 Then
-                        If Err().Number = 0 Then
+                        If Err.Number = 0 Then
                             For Each SNode In ChildNode.ChildNodes
-                                If LCase(Trim(SNode.Name)) = CStr("pdfaid:part") Then
+                                If LCase(Trim(SNode.Name)) = "pdfaid:part" Then
                                     foundpart = True
                                     ' A part of 1 or 2 is raised to 3. Any other value, including
                                     ' 3, is left alone, and an existing pdfaid:conformance is
@@ -386,33 +382,33 @@ Friend Module XMP
             ' The zf namespace carries the version: VersionSTR "1p0" gives
             ' urn:ferd:pdfa:CrossIndustryDocument:invoice:1p0#. CreateSchemaNode writes the same
             ' URN into namespaceURI, so the two stay in step.
-            DescElement.SetAttribute("xmlns:zf", CStr("urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#"))
+            DescElement.SetAttribute("xmlns:zf", "urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#")
             ' Children are added in a fixed order: ConformanceLevel, DocumentFileName,
             ' DocumentType, then Version.
             For i = 1 To 4
                 Select Case i
                     Case 1
-                        Dim child As XmlElement = xDoc.CreateElement("zf", "ConformanceLevel", CStr("urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#"))
+                        Dim child As XmlElement = xDoc.CreateElement("zf", "ConformanceLevel", "urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#")
                         ' A profile value outside the three members leaves ConformanceLevel empty.
                         Select Case ZProfile
                             Case ZUGFeRDProfile.basic
-                                child.InnerText = CStr("BASIC")
+                                child.InnerText = "BASIC"
                             Case ZUGFeRDProfile.comfort
-                                child.InnerText = CStr("COMFORT")
+                                child.InnerText = "COMFORT"
                             Case ZUGFeRDProfile.extended
-                                child.InnerText = CStr("EXTENDED")
+                                child.InnerText = "EXTENDED"
                         End Select
                         DescElement.AppendChild(child)
                     Case 2
-                        Dim child2 As XmlElement = xDoc.CreateElement("zf", "DocumentFileName", CStr("urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#"))
-                        child2.InnerText = CStr("ZUGFeRD-invoice.xml")
+                        Dim child2 As XmlElement = xDoc.CreateElement("zf", "DocumentFileName", "urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#")
+                        child2.InnerText = "ZUGFeRD-invoice.xml"
                         DescElement.AppendChild(child2)
                     Case 3
-                        Dim child3 As XmlElement = xDoc.CreateElement("zf", "DocumentType", CStr("urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#"))
-                        child3.InnerText = CStr("INVOICE")
+                        Dim child3 As XmlElement = xDoc.CreateElement("zf", "DocumentType", "urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#")
+                        child3.InnerText = "INVOICE"
                         DescElement.AppendChild(child3)
                     Case 4
-                        Dim child4 As XmlElement = xDoc.CreateElement("zf", "Version", CStr("urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#"))
+                        Dim child4 As XmlElement = xDoc.CreateElement("zf", "Version", "urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#")
                         ' Undoes the p-encoding, so "1p0" becomes "1.0". Because the text is
                         ' lowercased first, an uppercase P is turned into a dot too.
                         child4.InnerText = Replace(LCase(VersionSTR), "p", ".")
@@ -432,7 +428,7 @@ Friend Module XMP
 
         End If
 
-        Err().Clear()
+        Err.Clear()
     End Sub
     ''' <summary>
     ''' Builds the PDF/A extension schema description that declares the zf prefix and its four
@@ -499,8 +495,8 @@ Friend Module XMP
         DescriptionElement = xDoc.CreateElement(RDF, "Description", RDFURI)
         DescriptionElement.SetAttribute("about", RDFURI, "")
         DescriptionElement.SetAttribute("xmlns:pdfaExtension", "http://www.aiim.org/pdfa/ns/extension/")
-        DescriptionElement.SetAttribute("xmlns:pdfaSchema", CStr(PDFASchemaURI))
-        DescriptionElement.SetAttribute("xmlns:pdfaProperty", CStr(PDFAPropertyURI))
+        DescriptionElement.SetAttribute("xmlns:pdfaSchema", PDFASchemaURI)
+        DescriptionElement.SetAttribute("xmlns:pdfaProperty", PDFAPropertyURI)
 
         SchemaElement = xDoc.CreateElement("pdfaExtension", "schemas", "http://www.aiim.org/pdfa/ns/extension/")
         SchemaBag = xDoc.CreateElement(RDF, "Bag", RDFURI)
@@ -519,7 +515,7 @@ Friend Module XMP
                     SchemaLiResource.AppendChild(tElement)
                 Case 2
                     Dim tElement As System.Xml.XmlElement = xDoc.CreateElement(PDFASchema, "namespaceURI", PDFASchemaURI)
-                    tElement.InnerText = CStr("urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#")
+                    tElement.InnerText = "urn:ferd:pdfa:CrossIndustryDocument:invoice:" & VersionSTR & "#"
                     SchemaLiResource.AppendChild(tElement)
                 Case 3
                     Dim tElement As System.Xml.XmlElement = xDoc.CreateElement(PDFASchema, "prefix", PDFASchemaURI)
@@ -584,30 +580,30 @@ Friend Module XMP
                     Case 1
                         Select Case j
                             Case 1
-                                PDFAv = CStr("DocumentFileName")
+                                PDFAv = "DocumentFileName"
                             Case 4
-                                PDFAv = CStr("name of the embedded XML invoice file")
+                                PDFAv = "name of the embedded XML invoice file"
                         End Select
                     Case 2
                         Select Case j
                             Case 1
-                                PDFAv = CStr("DocumentType")
+                                PDFAv = "DocumentType"
                             Case 4
-                                PDFAv = CStr("INVOICE")
+                                PDFAv = "INVOICE"
                         End Select
                     Case 3
                         Select Case j
                             Case 1
-                                PDFAv = CStr("Version")
+                                PDFAv = "Version"
                             Case 4
-                                PDFAv = CStr("The actual version of the ZUGFeRD data")
+                                PDFAv = "The actual version of the ZUGFeRD data"
                         End Select
                     Case 4
                         Select Case j
                             Case 1
-                                PDFAv = CStr("ConformanceLevel")
+                                PDFAv = "ConformanceLevel"
                             Case 4
-                                PDFAv = CStr("The conformance level of the ZUGFeRD data")
+                                PDFAv = "The conformance level of the ZUGFeRD data"
                         End Select
                 End Select
 
@@ -636,6 +632,6 @@ Friend Module XMP
         ' just before.
         Node.AppendChild(DescriptionElement)
 
-        Err().Clear()
+        Err.Clear()
     End Sub
 End Module

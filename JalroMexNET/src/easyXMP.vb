@@ -32,15 +32,15 @@ Public Class easyXMP
         XMP_AddZUGFeRD = XMPSegmentED
 
         If XMPData Is Nothing Then Exit Function
-        Err().Clear()
+        Err.Clear()
 
         If XMPData.Length > 10 Then
-            If Err().Number = 0 Then
+            If Err.Number = 0 Then
 
                 ' When none of the three markers occurs, the data is taken as bare XMP XML and
                 ' edited whole. Otherwise only the x:xmpmeta element is cut out and edited, so the
                 ' wrapper bytes around it survive exactly as they were.
-                If InStr(LCase(XMPDataSTR), CStr(Chr(60) & Chr(63))) = 0 And InStr(LCase(XMPDataSTR), CStr(Chr(63) & Chr(62))) = 0 And InStr(LCase(XMPDataSTR), CStr("xpacket begin")) = 0 Then
+                If InStr(LCase(XMPDataSTR), Chr(60) & Chr(63)) = 0 And InStr(LCase(XMPDataSTR), Chr(63) & Chr(62)) = 0 And InStr(LCase(XMPDataSTR), "xpacket begin") = 0 Then
                     XMP_AddZUGFeRD = XMP.XMP_AddZUGFeRD(XMPData, CType(ZProfile, XMP.ZUGFeRDProfile), VersionSTR)
                 Else
 
@@ -67,13 +67,13 @@ Public Class easyXMP
                                 XMP_AddZUGFeRD = XMP.XMP_AddZUGFeRD(XMPData, CType(ZProfile, XMP.ZUGFeRDProfile), VersionSTR)
                             Else
                                 Array.Resize(XMPSegmentES, CInt(sStart))
-                                Array.Copy(XMPData, CInt(0), XMPSegmentES, CInt(0), CInt(sStart))
+                                Array.Copy(XMPData, 0, XMPSegmentES, 0, CInt(sStart))
 
                                 Array.Resize(XMPSegmentOD, CInt(sEndSum))
-                                Array.Copy(XMPData, sStart, XMPSegmentOD, CInt(0), CInt(sEndSum))
+                                Array.Copy(XMPData, sStart, XMPSegmentOD, 0, CInt(sEndSum))
 
                                 Array.Resize(XMPSegmentCD, CInt(XMPData.Length - sEnd - 1))
-                                Array.Copy(XMPData, sStart + sEndSum, XMPSegmentCD, CInt(0), CInt(XMPData.Length - sEnd - 1))
+                                Array.Copy(XMPData, sStart + sEndSum, XMPSegmentCD, 0, CInt(XMPData.Length - sEnd - 1))
 
                                 ' Only the xmpmeta element is parsed and re-serialized. The prefix
                                 ' and suffix are copied back unchanged around the result.
@@ -82,17 +82,17 @@ Public Class easyXMP
                                 If XMPSegmentED Is Nothing Then
                                     XMP_AddZUGFeRD = XMP.XMP_AddZUGFeRD(XMPData, CType(ZProfile, XMP.ZUGFeRDProfile), VersionSTR)
                                 Else
-                                    Err().Clear()
+                                    Err.Clear()
                                     ' A successful edit adds elements, so a result no longer than
                                     ' the original element is treated as a failure. In that case
                                     ' the whole buffer is edited instead.
                                     If XMPSegmentED.Length > XMPSegmentOD.Length Then
-                                        If Err().Number = 0 Then
-                                            Array.Resize(XMPSegmentRD, CInt(XMPSegmentES.Length + XMPSegmentED.Length + XMPSegmentCD.Length))
+                                        If Err.Number = 0 Then
+                                            Array.Resize(XMPSegmentRD, XMPSegmentES.Length + XMPSegmentED.Length + XMPSegmentCD.Length)
 
-                                            Array.Copy(XMPSegmentES, CInt(0), XMPSegmentRD, 0, XMPSegmentES.Length)
-                                            Array.Copy(XMPSegmentED, CInt(0), XMPSegmentRD, XMPSegmentES.Length, XMPSegmentED.Length)
-                                            Array.Copy(XMPSegmentCD, CInt(0), XMPSegmentRD, (XMPSegmentES.Length + XMPSegmentED.Length), XMPSegmentCD.Length)
+                                            Array.Copy(XMPSegmentES, 0, XMPSegmentRD, 0, XMPSegmentES.Length)
+                                            Array.Copy(XMPSegmentED, 0, XMPSegmentRD, XMPSegmentES.Length, XMPSegmentED.Length)
+                                            Array.Copy(XMPSegmentCD, 0, XMPSegmentRD, (XMPSegmentES.Length + XMPSegmentED.Length), XMPSegmentCD.Length)
                                             XMP_AddZUGFeRD = XMPSegmentRD
                                         Else
                                             XMP_AddZUGFeRD = XMP.XMP_AddZUGFeRD(XMPData, CType(ZProfile, XMP.ZUGFeRDProfile), VersionSTR)
@@ -110,6 +110,6 @@ Public Class easyXMP
             End If
         End If
 
-        Err().Clear()
+        Err.Clear()
     End Function
 End Class
