@@ -218,7 +218,7 @@ Public Class PDF
     ''' through loadPDFFromFile or loadPDFFromMemory.
     ''' </summary>
     Public Sub New(Optional ByVal LiveCycleMode As Boolean = False)
-        MyBase.new()
+        MyBase.New()
 
         On Error Resume Next
 
@@ -245,7 +245,7 @@ Public Class PDF
     ''' and _pdfloaded mirrors the load result.
     ''' </summary>
     Public Sub New(ByVal PDFPath As String, Optional ByVal OwnwerPass As String = "", Optional ByVal ForceLiveCycleMode As Boolean = False)
-        MyBase.new()
+        MyBase.New()
 
         On Error Resume Next
 
@@ -260,7 +260,7 @@ Public Class PDF
     ''' Same as the path constructor, but reads the document from a byte array.
     ''' </summary>
     Public Sub New(ByVal PDFBytes() As Byte, Optional ByVal OwnwerPass As String = "", Optional ByVal ForceLiveCycleMode As Boolean = False)
-        MyBase.new()
+        MyBase.New()
 
         On Error Resume Next
 

@@ -23,7 +23,7 @@ namespace Zip
     {
         private const string ZipFilter = "ZIP Archive (*.zip)|*.zip|All files (*.*)|*.*";
 
-        private void Form1_Load(object sender, EventArgs e)
+        private void frmMain_Load(object sender, EventArgs e)
         {
             // Restoring the widths raises ColumnWidthChanged, which must not save them again.
             LoadingGUI = true;

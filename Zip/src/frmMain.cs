@@ -2264,11 +2264,11 @@ namespace Zip
         /// </summary>
         private void TestToolStripMenuItem_Click(object sender, EventArgs e)
         {
-            string hallo = "hannah";
+            string message = "hannah";
 
-            byte[] encmsg = Crypto.EncryptWithCerts(hallo, Crypto.get_AllChoosenCerts("11", false));
+            byte[] encmsg = Crypto.EncryptWithCerts(message, Crypto.get_AllChoosenCerts("11", false));
 
-            string ddd = Crypto.DecryptWithCerts(encmsg);
+            string decrypted = Crypto.DecryptWithCerts(encmsg);
         }
 
         /// <summary>
@@ -2310,7 +2310,7 @@ namespace Zip
         {
             // Load fires only when the form is first shown, so hooking it before
             // InitializeComponent is early enough.
-            Load += new EventHandler(Form1_Load);
+            Load += new EventHandler(frmMain_Load);
             this.Disposed += new EventHandler(frmMain_Disposed);
             exeName = LiceHelper.CallingExeName;
 
